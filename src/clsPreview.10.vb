@@ -15,7 +15,7 @@ Imports cwOPTDEF
 Partial Public Class clsPreview
     Inherits System.Windows.Forms.UserControl
 
-    Private Sub ScaleGraphics(ByVal GraphicsToScale As Graphics, ByVal ForText As Boolean)
+    Private Sub ScaleGraphics(ByVal GraphicsToScale As Graphics, Optional ByVal ForText As Boolean = False)
         Try
             ' With MatrixOrder.Append, the scale is applied first and the translation second, so
             ' the translation values are in screen pixels. Any exception leaves the transform as

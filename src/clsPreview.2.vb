@@ -92,7 +92,8 @@ Partial Public Class clsPreview
             PreviewGraphics = System.Drawing.Graphics.FromImage(PreviewBitmap)
 
             ' The layers below are stacked in this order, and the order sets what covers what.
-            ' Holes go over copper, the selection goes over components, and notes go on top.
+            ' Holes go over copper, the selection goes over components, and notes, then the filter
+            ' toolbar, go on top.
             PreviewGraphics.Clear(BackGroundBrush.Color)
 
             PreviewGraphics.DrawImage(BoardBitmap, New System.Drawing.Point(0, 0))
@@ -124,6 +125,8 @@ Partial Public Class clsPreview
             End If
 
             If lShowNotes Then PreviewGraphics.DrawImage(AnnotationsBitmap, New System.Drawing.Point(0, 0))
+
+            If FilterToolBitmap IsNot Nothing Then PreviewGraphics.DrawImage(FilterToolBitmap, New System.Drawing.Point(0, 0))
 
             ' The result goes straight to the control's surface rather than through Paint, so it
             ' stays only until the next time this runs.

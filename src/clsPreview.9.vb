@@ -27,8 +27,8 @@ Partial Public Class clsPreview
         ' This draws one instance of a component, or one extrusion of it when ExtrudeNo is
         ' non-zero. Colour, transparency and outline-or-fill are chosen by type and depth. Any
         ' exception ends this component's draw with nothing reported.
-        Dim startPointX As Double, startPointY As Double, endPointX As Double, endPointY As Double, angle As Double
-        Dim X As Double, Y As Double, Radius As Double, startAngle As Double, SweepAngle As Double
+        Dim startPointX As Single, startPointY As Single, endPointX As Single, endPointY As Single, angle As Double
+        Dim X As Single, Y As Single, Radius As Single, startAngle As Single, SweepAngle As Single
         Dim ColourRed, ColourGreen, ColourBlue As Byte
         Dim ColourTrans As Byte
         Dim FadeToWhite As Byte

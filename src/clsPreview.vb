@@ -402,7 +402,7 @@ Partial Public Class clsPreview
     End Function
 
     Private Function DrawSelectionFilter(Optional ByVal opacity As Single = 1, Optional ByVal checkMousePosition As Boolean = False, Optional ByVal hasClicked As Boolean = False) As Boolean
-        Return Nothing
+        Return GetFilterToolGraphics(opacity, checkMousePosition, hasClicked) IsNot Nothing
     End Function
 
     Private Function CheckBoundsFromSelectionType(selType As enSelectionFilter) As Boolean
