@@ -37,12 +37,14 @@ Public Module SampleBoard
         board.Vias = {New PointF(45, 30), New PointF(65, 30), New PointF(40, 50)}.Select(
             Function(p, n) Hole(ecad, clsBaseComponent.ComponentType.via, "V" & n + 1, 0.8, clsExtrusion.enmExtrudeType.extBOSS, p.X, p.Y)).ToArray
 
+        ' A trace has an extrusion a segment: traces meet at (50, 42), end on pads and vias.
         board.Traces = {
-            Copper(ecad, clsBaseComponent.ComponentType.trace, "T1", TopCopper, {Line(41, 42, 50, 42), Line(50, 42, 58, 50)}, 0.5),
-            Copper(ecad, clsBaseComponent.ComponentType.trace, "T2", TopCopper, {Line(41, 38, 45, 30)}, 0.5),
-            Copper(ecad, clsBaseComponent.ComponentType.trace, "T3", TopCopper, {Line(72, 50, 78, 50), Arc(78, 50, 82, 54, 90), Line(82, 54, 82, 60)}, 0.5),
-            Copper(ecad, clsBaseComponent.ComponentType.trace, "T4", BottomCopper, {Line(45, 30, 47, 20)}, 0.5),
-            Copper(ecad, clsBaseComponent.ComponentType.trace, "T5", BottomCopper, {Line(53, 20, 65, 30), Line(65, 30, 65, 45)}, 0.5)}
+            Trace(ecad, "T1", TopCopper, Line(39.5, 42, 50, 42), Line(50, 42, 60, 50)),
+            Trace(ecad, "T2", TopCopper, Line(39.5, 38, 43, 34), Line(43, 34, 45, 30)),
+            Trace(ecad, "T3", TopCopper, Line(70, 50, 78, 50), Arc(78, 50, 82, 54, 90), Line(82, 54, 82, 60)),
+            Trace(ecad, "T4", BottomCopper, Line(45, 30, 46, 25), Line(46, 25, 47, 20)),
+            Trace(ecad, "T5", BottomCopper, Line(53, 20, 65, 30), Line(65, 30, 65, 45)),
+            Trace(ecad, "T6", TopCopper, Line(50, 42, 50, 36), Line(50, 36, 65, 30))}
 
         board.Pads = {
             Pad(ecad, "P1", TopCopper, 39.5, 42, 3, 1.2), Pad(ecad, "P2", TopCopper, 39.5, 38, 3, 1.2),
@@ -67,6 +69,9 @@ Public Module SampleBoard
         result.Shape.Extrusions = extrusions
         For Each inst As clsInstance In instances
             inst.parentComponent = result
+            ' The host's own object for an instance: its node in the host's tree, tagged with the
+            ' first revision that holds it.
+            inst.Tag = New TreeNode(If(inst.RefDes <> "", inst.RefDes, id)) With {.Tag = "1"}
         Next
         Return result
     End Function
@@ -79,6 +84,16 @@ Public Module SampleBoard
 
     Public Function Solid(ByVal segments As clsLineSegment(), ByVal zMin As Double, ByVal zMax As Double) As clsExtrusion
         Return New clsExtrusion With {.LineSegments = segments, .zMin = zMin, .zMax = zMax}
+    End Function
+
+    ''' <summary>A trace 0.5 wide, one extrusion a segment.</summary>
+    Public Function Trace(ByVal ecad As clsECAD, ByVal id As String, ByVal layer As Integer, ByVal ParamArray segments As clsLineSegment()) As clsBaseComponent
+        Dim result As clsBaseComponent = Copper(ecad, clsBaseComponent.ComponentType.trace, id, layer, {}, 0.5)
+        Dim face As clsExtrusion = result.Shape.Extrusions(0)
+        result.Shape.Extrusions = segments.Select(Function(s) New clsExtrusion With {
+            .LineSegments = {s}, .LineWidth = face.LineWidth, .zMin = face.zMin, .zMax = face.zMax, .zMinLayer = layer, .zMaxLayer = layer,
+            .zMinDef = eLayerDef.Layer, .zMaxDef = eLayerDef.Layer}).ToArray
+        Return result
     End Function
 
     ''' <summary>A trace, pad or filled area on a copper layer; a trace (solid False) has no thickness.</summary>

@@ -398,6 +398,7 @@ Partial Public Class clsPreview
         End If
         ' The screen is refreshed once, after all items, if any call asked for it.
         If lPutPreviewOnScreen Then PutPreviewOnScreen()
+        Return lPutPreviewOnScreen
     End Function
 
 #End Region

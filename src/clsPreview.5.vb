@@ -616,6 +616,19 @@ Partial Public Class clsPreview
         Return returnHash
     End Function
 
+    ''' <summary>
+    ''' The part of path inside rect (both in board units), as a region in pixels. Built from the
+    ''' rectangle and in pixels because Mono's libgdiplus rasterises a path region in world units
+    ''' and gives an empty result for a path region intersected with a rectangle.
+    ''' </summary>
+    Private Function ClipPathRegion(ByVal path As GraphicsPath, ByVal rect As RectangleF) As Region
+        Dim pixelPath As GraphicsPath = CType(path.Clone, GraphicsPath)
+        pixelPath.Transform(New Matrix(pScale, 0, 0, pScale, 0, 0))
+        Dim result As New Region(New RectangleF(rect.X * pScale, rect.Y * pScale, rect.Width * pScale, rect.Height * pScale))
+        result.Intersect(pixelPath)
+        Return result
+    End Function
+
     Private Function CompareBounds(ByVal rect1 As RectangleF, ByVal rect2 As RectangleF, ByVal tolerance As Single) As Boolean
         Dim A1 As Single
         Dim A2 As Single
@@ -669,11 +682,10 @@ Partial Public Class clsPreview
             For Each dictEntry In pathTable
                 inst = CType(dictEntry.Key, cwUDT.clsInstance)
                 gPath = CType(dictEntry.Value, GraphicsPath)
-                r = New Region(gPath)
-                ' The whole feature's bounds are taken before Intersect, because after it the
-                ' region holds only the overlap with rect.
-                If Me.SelectionType = enSelectionType.Area Then bounds = r.GetBounds(g)
-                r.Intersect(rect)
+                r = ClipPathRegion(gPath, rect)
+                ' The whole feature's bounds are taken from the whole path, clipped to its own
+                ' bounds, because r holds only the overlap with rect.
+                If Me.SelectionType = enSelectionType.Area Then bounds = ClipPathRegion(gPath, gPath.GetBounds).GetBounds(g)
                 ' With checkBounds the only test is whether any part of the path's bounding box
                 ' falls inside rect. No side or area filter is applied.
                 If (checkBounds) Then

@@ -63,9 +63,7 @@ Partial Public Class clsPreview
         For Each newDic In pathTable
 
             gfxPath = CType(newDic.Value, GraphicsPath)
-            Dim theRegion As New Region(gfxPath)
-
-            theRegion.Intersect(intersectRect)
+            Dim theRegion As Region = ClipPathRegion(gfxPath, intersectRect)
 
             If Not theRegion.IsEmpty(bitMapGfx) Then
 

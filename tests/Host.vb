@@ -39,11 +39,19 @@ Public Class Host
         Loop While Now < until
     End Sub
 
-    ''' <summary>The pixel of board point x, y at zoom to fit (the board 100 x 70 with 5% margins).</summary>
+    ''' <summary>The board area fitted to the control: at zoom to fit, the board 100 x 70 with 5% margins.</summary>
+    Public View As New RectangleF(-5, -3.5, 110, 77)
+
+    ''' <summary>The view after a zoom to the box minX..maxY with 4% margins.</summary>
+    Public Sub ZoomedTo(ByVal minX As Single, ByVal minY As Single, ByVal maxX As Single, ByVal maxY As Single)
+        View = RectangleF.FromLTRB(minX - (maxX - minX) * 0.04F, minY - (maxY - minY) * 0.04F, maxX + (maxX - minX) * 0.04F, maxY + (maxY - minY) * 0.04F)
+    End Sub
+
+    ''' <summary>The pixel of board point x, y in View.</summary>
     Public Function Pt(ByVal x As Double, ByVal y As Double, Optional ByVal topView As Boolean = True) As Point
-        Dim scale As Double = Math.Min(Preview.Width / 110, Preview.Height / 77)
-        Dim dx As Double = (x - 50) * scale
-        Return New Point(CInt(Preview.Width / 2 + If(topView, dx, -dx)), CInt(Preview.Height / 2 - (y - 35) * scale))
+        Dim scale As Double = Math.Min(Preview.Width / View.Width, Preview.Height / View.Height)
+        Dim dx As Double = (x - (View.Left + View.Width / 2)) * scale
+        Return New Point(CInt(Preview.Width / 2 + If(topView, dx, -dx)), CInt(Preview.Height / 2 - (y - (View.Top + View.Height / 2)) * scale))
     End Function
 
     Public Function Snap() As Bitmap
@@ -100,12 +108,51 @@ Public Class Host
         Pump(50)
     End Sub
 
-    ''' <summary>Opens the context menu (as its Opening decides) and clicks the item named.</summary>
-    Public Function Menu(ByVal name As String) As ToolStripItem
-        Dim strip As ContextMenuStrip = Preview.ContextMenuStrip
-        strip.Show(Preview, New Point(10, 10))
+    ''' <summary>A right click: the button goes down and up, then the context menu is about to open.</summary>
+    Public Sub RightClick(ByVal p As Point)
+        Down(p, MouseButtons.Right)
+        Up(p, MouseButtons.Right)
+        Opening()
+    End Sub
+
+    ''' <summary>
+    ''' Raises the context menu's Opening event, as a right click does; the menu is not drawn, so
+    ''' an item's Available tells whether Opening showed it.
+    ''' </summary>
+    Public Function Opening() As Boolean
+        Dim e As New ComponentModel.CancelEventArgs
+        GetType(ToolStripDropDown).GetMethod("OnOpening", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(Preview.ContextMenuStrip, {e})
         Pump(50)
-        Return strip.Items(name)
+        Return Not e.Cancel
+    End Function
+
+    ''' <summary>Runs xdotool, which moves the real pointer and presses real keys.</summary>
+    Public Shared Sub XDo(ByVal args As String)
+        Process.Start("xdotool", args).WaitForExit()
+        Pump(200)
+    End Sub
+
+    ''' <summary>The context menu's item named, after its Opening.</summary>
+    Public Function Menu(ByVal name As String) As ToolStripItem
+        Opening()
+        Return Preview.ContextMenuStrip.Items(name)
+    End Function
+
+    ''' <summary>Closes the next message box once it shows, and gives its text.</summary>
+    Public Shared Function AnswerMessageBox() As Func(Of String)
+        Dim text As String = Nothing
+        Dim timer As New Timer With {.Interval = 200}
+        AddHandler timer.Tick, Sub()
+                                   For Each f As Form In Application.OpenForms.Cast(Of Form).ToArray
+                                       If f.GetType.Name = "MessageBoxForm" Then
+                                           text = CStr(f.GetType.GetField("msgbox_text", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(f))
+                                           f.Close()
+                                           timer.Stop()
+                                       End If
+                                   Next
+                               End Sub
+        timer.Start()
+        Return Function() text
     End Function
 
     Public Shared Function Near(ByVal a As Color, ByVal b As Color, Optional ByVal tolerance As Integer = 12) As Boolean

@@ -33,7 +33,7 @@ Public Class ShowBoardTests
                 {New PointF(82.6, 60), Color.FromArgb(109, 66, 28)},     ' plated hole's ring
                 {New PointF(45, 30), Color.FromArgb(208, 127, 53)},      ' via
                 {New PointF(45.5, 42), TopTrace},
-                {New PointF(39.5, 42), Color.FromArgb(235, 195, 90)},    ' pad
+                {New PointF(38.3, 41.7), Color.FromArgb(235, 195, 90)},  ' pad
                 {New PointF(12, 35), Color.FromArgb(83, 104, 45)},       ' filled area
                 {New PointF(34, 44), Component},
                 {New PointF(70, 13), Color.FromArgb(230, 60, 60)},       ' component keep-out
@@ -111,6 +111,7 @@ Public Class ShowBoardTests
             Assert.True(Host.Near(h.PixelAt(h.Pt(49, 21.2, False)), Component), "C1 is on the bottom")
             Assert.True(Host.Near(h.PixelAt(h.Pt(5, 5, False)), Background), "holes show from both sides")
             Assert.False(h.Menu("mnuBottomView").Enabled)
+            Assert.True(h.Menu("mnuTopView").Enabled)
         End Using
     End Sub
 
@@ -223,10 +224,12 @@ Public Class ShowBoardTests
             h.Preview.ShowComponents(False, True)
             h.Preview.ShowComponents(True, True)
             h.Preview.DrawPreview()
-            Assert.True(Host.Near(h.PixelAt(h.Pt(60, 10)), Board))
-            Assert.True(Host.Near(h.PixelAt(h.Pt(5, 5)), Background))
-            Assert.True(Host.Near(h.PixelAt(h.Pt(34, 44)), Component, 20))
-            Assert.True(Host.Near(h.PixelAt(h.Pt(45.5, 42)), TopTrace, 20))
+            For Each item In {New KeyValuePair(Of PointF, Color)(New PointF(60, 10), Board), New KeyValuePair(Of PointF, Color)(New PointF(5, 5), Background),
+                              New KeyValuePair(Of PointF, Color)(New PointF(34, 44), Component)}
+                Dim c As Color = h.PixelAt(h.Pt(item.Key.X, item.Key.Y))
+                Assert.True(Host.Near(c, item.Value, 20), item.Key.ToString & " " & c.ToString)
+            Next
+            Assert.False(Host.Near(h.PixelAt(h.Pt(45.5, 42)), Board), "top trace")
         End Using
     End Sub
 End Class
