@@ -271,6 +271,9 @@ Partial Public Class clsPreview
                     End If
                     If PreviewBitmap IsNot Nothing Then
                         OnScreenDC.DrawImage(PB_DC, 0, 0)
+                        ' Under Mono a Graphics finalized after its bitmap is gone crashes, so
+                        ' the copy's Graphics goes first.
+                        OS_G.Dispose()
                         PB_DC.Dispose()
                         GC.Collect()
                     End If
@@ -543,6 +546,9 @@ Partial Public Class clsPreview
             ' The function returns True even when the dialog is cancelled. It returns False only
             ' on an exception.
             If PrintDialog1.ShowDialog = Windows.Forms.DialogResult.OK Then
+                ' Mono keeps the controller of an earlier preview on the document, which would
+                ' send this job to the preview instead of the printer.
+                PrintDocument1.PrintController = New System.Drawing.Printing.StandardPrintController
                 PrintDocument1.Print()
             End If
             Return True
@@ -553,6 +559,8 @@ Partial Public Class clsPreview
 
     Public Function ShowPrintPreview() As Boolean
         Try
+            ' Mono previews through the controller left by an earlier print unless there is none.
+            PrintDocument1.PrintController = Nothing
             PrintPreviewDialog1.ShowDialog()
             Return True
         Catch

@@ -88,6 +88,7 @@ Partial Public Class clsPreview
 
     Sub PutPreviewOnScreen()
         Try
+            If PreviewGraphics IsNot Nothing Then PreviewGraphics.Dispose()
             PreviewBitmap = New System.Drawing.Bitmap(Me.Width, Me.Height)
             PreviewGraphics = System.Drawing.Graphics.FromImage(PreviewBitmap)
 
@@ -175,6 +176,7 @@ Partial Public Class clsPreview
 
                 ' PreviewBitmap now has paper size. A later DrawPreview(True) will not exit early
                 ' unless the control happens to match that size.
+                If PreviewGraphics IsNot Nothing Then PreviewGraphics.Dispose()
                 PreviewBitmap = New System.Drawing.Bitmap(PaperWidth, PaperHeight)
                 PreviewGraphics = System.Drawing.Graphics.FromImage(PreviewBitmap)
 

@@ -401,6 +401,7 @@ Partial Public Class clsPreview
         End If
 
 
+        If FilterToolGraphics IsNot Nothing Then FilterToolGraphics.Dispose()
         FilterToolBitmap = New Bitmap(Me.Width, compIcon.Height)
         FilterToolGraphics = Graphics.FromImage(FilterToolBitmap)
 
@@ -539,6 +540,7 @@ Partial Public Class clsPreview
 
                 ScaleGraphics(ComponentsGraphics)
 
+                If RefDesGraphics IsNot Nothing Then RefDesGraphics.Dispose()
                 RefDesBitmap = New Bitmap(BitmapWidth, BitmapHeight)
                 RefDesGraphics = Graphics.FromImage(RefDesBitmap)
 

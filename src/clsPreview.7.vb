@@ -456,7 +456,7 @@ Partial Public Class clsPreview
 				Next
 
                 'Create board background image for the Registration Marks
-                If Not IsNothing(topTracesBMP) And Not IsNothing(bottomTracesBMP) Then
+                If Not IsNothing(topTracesBMP) Or Not IsNothing(bottomTracesBMP) Then
                     'Top Image
                     If topTracesBMP <> "" Then
                         ' Only the image for the side currently viewed is written. The other

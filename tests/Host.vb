@@ -138,20 +138,25 @@ Public Class Host
         Return Preview.ContextMenuStrip.Items(name)
     End Function
 
-    ''' <summary>Closes the next message box once it shows, and gives its text.</summary>
-    Public Shared Function AnswerMessageBox() As Func(Of String)
-        Dim text As String = Nothing
+    ''' <summary>Once a form of the type named shows, hands it to answer, then closes it.</summary>
+    Public Shared Sub AnswerDialog(ByVal typeName As String, ByVal answer As Action(Of Form))
         Dim timer As New Timer With {.Interval = 200}
         AddHandler timer.Tick, Sub()
                                    For Each f As Form In Application.OpenForms.Cast(Of Form).ToArray
-                                       If f.GetType.Name = "MessageBoxForm" Then
-                                           text = CStr(f.GetType.GetField("msgbox_text", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(f))
-                                           f.Close()
+                                       If f.GetType.Name = typeName Then
                                            timer.Stop()
+                                           answer(f)
+                                           f.Close()
                                        End If
                                    Next
                                End Sub
         timer.Start()
+    End Sub
+
+    ''' <summary>Closes the next message box once it shows, and gives its text.</summary>
+    Public Shared Function AnswerMessageBox() As Func(Of String)
+        Dim text As String = Nothing
+        AnswerDialog("MessageBoxForm", Sub(f) text = CStr(f.GetType.GetField("msgbox_text", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(f)))
         Return Function() text
     End Function
 
@@ -161,8 +166,14 @@ Public Class Host
 
     Public Sub Dispose() Implements IDisposable.Dispose
         RemoveHandler clsSelectionManager.SelectionEvent, AddressOf Record
+        ' Mono's libgdiplus and Xlib are not safe from the finalizer thread while this thread
+        ' draws: what the test left behind is finalized here, while nothing else runs.
+        GC.Collect()
+        GC.WaitForPendingFinalizers()
         Form.Close()
         Form.Dispose()
         Pump(50)
+        GC.Collect()
+        GC.WaitForPendingFinalizers()
     End Sub
 End Class
