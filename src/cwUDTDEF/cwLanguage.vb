@@ -22,9 +22,9 @@ Namespace cwLanguage
                     Loop
                 End Using
             End If
-            Dim text As String = ""
-            Table.TryGetValue(id, text)
-            Return text
+            Dim text As String = Nothing
+            If Table.TryGetValue(id, text) Then Return text
+            Return ""
         End Function
     End Class
 

@@ -58,15 +58,15 @@ Namespace cwOPTDEF
         End Sub
 
         Public Sub GetGeometryColour(ByVal preview As Boolean, ByVal type As clsBaseComponent.ComponentType, ByRef R As Byte, ByRef G As Byte, ByRef B As Byte, ByRef T As Byte)
-            Dim c As Color = OtherGeometry
-            GeometryColours.TryGetValue(type, c)
+            Dim c As Color
+            If Not GeometryColours.TryGetValue(type, c) Then c = OtherGeometry
             Split(c, R, G, B, T)
         End Sub
 
         ''' <summary>The board's colour with A its alpha.</summary>
         Public Sub BoardColour(ByRef R As Byte, ByRef G As Byte, ByRef B As Byte, ByRef A As Byte)
-            Dim c As Color = OtherGeometry
-            GeometryColours.TryGetValue(clsBaseComponent.ComponentType.BOARD, c)
+            Dim c As Color
+            If Not GeometryColours.TryGetValue(clsBaseComponent.ComponentType.BOARD, c) Then c = OtherGeometry
             R = c.R : G = c.G : B = c.B : A = c.A
         End Sub
 
