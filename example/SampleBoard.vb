@@ -52,7 +52,7 @@ Public Module SampleBoard
             Pad(ecad, "P5", BottomCopper, 47, 20, 1.6, 2), Pad(ecad, "P6", BottomCopper, 53, 20, 1.6, 2)}
 
         board.FilledAreas = {Copper(ecad, clsBaseComponent.ComponentType.FilledArea, "GND", TopCopper,
-                                    {Line(10, 30, 25, 30), Line(25, 30, 25, 45), Line(25, 45, 15, 45), Line(15, 45, 10, 40), Line(10, 40, 10, 30)}, 0, True)}
+                                    {Line(10, 30, 25, 30), Line(25, 30, 25, 45), Line(25, 45, 15, 45), Line(15, 45, 10, 40), Line(10, 40, 10, 30)})}
 
         board.CompKeepOuts = {Outline(ecad, clsBaseComponent.ComponentType.compkeepout, "KO1", Rect(70, 8, 90, 18), top, True)}
         board.RouteKeepOuts = {Outline(ecad, clsBaseComponent.ComponentType.routekeepout, "RK1", Rect(20, 5, 35, 12), bottom, False)}
@@ -86,32 +86,27 @@ Public Module SampleBoard
         Return New clsExtrusion With {.LineSegments = segments, .zMin = zMin, .zMax = zMax}
     End Function
 
-    ''' <summary>A trace 0.5 wide, one extrusion a segment.</summary>
+    ''' <summary>A trace 0.5 wide on the copper's outer face, one extrusion a segment.</summary>
     Public Function Trace(ByVal ecad As clsECAD, ByVal id As String, ByVal layer As Integer, ByVal ParamArray segments As clsLineSegment()) As clsBaseComponent
-        Dim result As clsBaseComponent = Copper(ecad, clsBaseComponent.ComponentType.trace, id, layer, {}, 0.5)
-        Dim face As clsExtrusion = result.Shape.Extrusions(0)
-        result.Shape.Extrusions = segments.Select(Function(s) New clsExtrusion With {
-            .LineSegments = {s}, .LineWidth = face.LineWidth, .zMin = face.zMin, .zMax = face.zMax, .zMinLayer = layer, .zMaxLayer = layer,
-            .zMinDef = eLayerDef.Layer, .zMaxDef = eLayerDef.Layer}).ToArray
-        Return result
+        Dim face As Double = If(layer = TopCopper, LayerZ(layer, 1), LayerZ(layer, 0))
+        Return Item(Of clsBaseComponent)(ecad, clsBaseComponent.ComponentType.trace, id,
+                                         segments.Select(Function(s) OnLayer({s}, layer, face, face, 0.5)).ToArray, Place(0, 0, 0, layer = TopCopper))
     End Function
 
-    ''' <summary>A trace, pad or filled area on a copper layer; a trace (solid False) has no thickness.</summary>
+    ''' <summary>A pad or filled area as thick as its copper layer.</summary>
     Public Function Copper(ByVal ecad As clsECAD, ByVal type As clsBaseComponent.ComponentType, ByVal id As String, ByVal layer As Integer,
-                           ByVal segments As clsLineSegment(), ByVal width As Double, Optional ByVal solid As Boolean = False,
-                           Optional ByVal x As Double = 0, Optional ByVal y As Double = 0) As clsBaseComponent
-        Dim e As New clsExtrusion With {.LineSegments = segments, .LineWidth = width, .zMin = LayerZ(layer, 0), .zMax = LayerZ(layer, 1),
-                                        .zMinLayer = layer, .zMaxLayer = layer, .zMinDef = eLayerDef.Layer, .zMaxDef = eLayerDef.Layer}
-        If Not solid Then
-            ' A trace lies on the copper's outer face.
-            If layer = TopCopper Then e.zMin = e.zMax Else e.zMax = e.zMin
-        End If
-        Return Item(Of clsBaseComponent)(ecad, type, id, {e}, Place(x, y, 0, layer = TopCopper))
+                           ByVal segments As clsLineSegment(), Optional ByVal x As Double = 0, Optional ByVal y As Double = 0) As clsBaseComponent
+        Return Item(Of clsBaseComponent)(ecad, type, id, {OnLayer(segments, layer, LayerZ(layer, 0), LayerZ(layer, 1), 0)}, Place(x, y, 0, layer = TopCopper))
+    End Function
+
+    Private Function OnLayer(ByVal segments As clsLineSegment(), ByVal layer As Integer, ByVal zMin As Double, ByVal zMax As Double, ByVal width As Double) As clsExtrusion
+        Return New clsExtrusion With {.LineSegments = segments, .LineWidth = width, .zMin = zMin, .zMax = zMax, .zMinLayer = layer, .zMaxLayer = layer,
+                                      .zMinDef = eLayerDef.Layer, .zMaxDef = eLayerDef.Layer}
     End Function
 
     Public Function Pad(ByVal ecad As clsECAD, ByVal id As String, ByVal layer As Integer, ByVal x As Double, ByVal y As Double,
                         ByVal width As Double, ByVal height As Double) As clsBaseComponent
-        Return Copper(ecad, clsBaseComponent.ComponentType.Pad, id, layer, Rect(-width / 2, -height / 2, width / 2, height / 2), 0, True, x, y)
+        Return Copper(ecad, clsBaseComponent.ComponentType.Pad, id, layer, Rect(-width / 2, -height / 2, width / 2, height / 2), x, y)
     End Function
 
     ''' <summary>A round hole or via through the board, its circle round the instance position.</summary>

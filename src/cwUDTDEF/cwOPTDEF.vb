@@ -50,17 +50,17 @@ Namespace cwOPTDEF
         Public ReverseMouseWheelZoom As Boolean
 
         Public Sub PreviewBackground(ByRef R As Byte, ByRef G As Byte, ByRef B As Byte, ByRef T As Byte)
-            Split(Background, R, G, B, T)
+            SplitColour(Background, R, G, B, T)
         End Sub
 
         Public Sub PreviewHighlight(ByRef R As Byte, ByRef G As Byte, ByRef B As Byte, ByRef T As Byte)
-            Split(Highlight, R, G, B, T)
+            SplitColour(Highlight, R, G, B, T)
         End Sub
 
         Public Sub GetGeometryColour(ByVal preview As Boolean, ByVal type As clsBaseComponent.ComponentType, ByRef R As Byte, ByRef G As Byte, ByRef B As Byte, ByRef T As Byte)
             Dim c As Color
             If Not GeometryColours.TryGetValue(type, c) Then c = OtherGeometry
-            Split(c, R, G, B, T)
+            SplitColour(c, R, G, B, T)
         End Sub
 
         ''' <summary>The board's colour with A its alpha.</summary>
@@ -70,7 +70,7 @@ Namespace cwOPTDEF
             R = c.R : G = c.G : B = c.B : A = c.A
         End Sub
 
-        Private Shared Sub Split(ByVal c As Color, ByRef R As Byte, ByRef G As Byte, ByRef B As Byte, ByRef T As Byte)
+        Private Shared Sub SplitColour(ByVal c As Color, ByRef R As Byte, ByRef G As Byte, ByRef B As Byte, ByRef T As Byte)
             R = c.R : G = c.G : B = c.B
             T = CByte(Math.Round((255 - c.A) / 2.55))
         End Sub
