@@ -53,7 +53,11 @@ Public Class HostRequestTests
                 Host.XDo("keyup Control_L")
             End Try
             Assert.Equal("ZoomSelection FilterOut FilterIn Properties BuildInCAD(off)", Shown(h))
-            Assert.Equal({"FilterOut", "RequestBuildInCAD", "ShowProperties"}, h.Events.Where(Function(e) Not e.StartsWith("Selection")).OrderBy(Function(e) e))
+            h.Menu("mnuZoomSelection").PerformClick()
+            Host.Pump()
+            h.ZoomedTo(44.6, 29.6, 71, 52)
+            Assert.True(Host.Near(h.PixelAt(h.Pt(70, 48.3)), Color.FromArgb(255, 140, 0)), "R2, selected, at the edge of the zoomed view")
+            Assert.Equal({"FilterOut", "RequestBuildInCAD", "ShowProperties", "ZoomToSelection"}, h.Events.Where(Function(e) Not e.StartsWith("Selection")).OrderBy(Function(e) e))
         End Using
     End Sub
 
