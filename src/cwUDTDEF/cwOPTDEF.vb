@@ -58,17 +58,20 @@ Namespace cwOPTDEF
         End Sub
 
         Public Sub GetGeometryColour(ByVal preview As Boolean, ByVal type As clsBaseComponent.ComponentType, ByRef R As Byte, ByRef G As Byte, ByRef B As Byte, ByRef T As Byte)
-            Dim c As Color
-            If Not GeometryColours.TryGetValue(type, c) Then c = OtherGeometry
-            SplitColour(c, R, G, B, T)
+            SplitColour(GeometryColour(type), R, G, B, T)
         End Sub
 
         ''' <summary>The board's colour with A its alpha.</summary>
         Public Sub BoardColour(ByRef R As Byte, ByRef G As Byte, ByRef B As Byte, ByRef A As Byte)
-            Dim c As Color
-            If Not GeometryColours.TryGetValue(clsBaseComponent.ComponentType.BOARD, c) Then c = OtherGeometry
+            Dim c As Color = GeometryColour(clsBaseComponent.ComponentType.BOARD)
             R = c.R : G = c.G : B = c.B : A = c.A
         End Sub
+
+        Private Function GeometryColour(ByVal type As clsBaseComponent.ComponentType) As Color
+            Dim c As Color
+            If Not GeometryColours.TryGetValue(type, c) Then c = OtherGeometry
+            Return c
+        End Function
 
         Private Shared Sub SplitColour(ByVal c As Color, ByRef R As Byte, ByRef G As Byte, ByRef B As Byte, ByRef T As Byte)
             R = c.R : G = c.G : B = c.B
