@@ -619,12 +619,13 @@ Partial Public Class clsPreview
     ''' <summary>
     ''' The part of path inside rect (both in board units), as a region in pixels. Built from the
     ''' rectangle and in pixels because Mono's libgdiplus rasterises a path region in world units
-    ''' and gives an empty result for a path region intersected with a rectangle.
+    ''' and gives an empty result for a path region intersected with a rectangle, or with a
+    ''' rectangle of about one pixel that does not cover whole pixels: the rectangle is widened to them.
     ''' </summary>
     Private Function ClipPathRegion(ByVal path As GraphicsPath, ByVal rect As RectangleF) As Region
         Dim pixelPath As GraphicsPath = CType(path.Clone, GraphicsPath)
         pixelPath.Transform(New Matrix(pScale, 0, 0, pScale, 0, 0))
-        Dim result As New Region(New RectangleF(rect.X * pScale, rect.Y * pScale, rect.Width * pScale, rect.Height * pScale))
+        Dim result As New Region(RectangleF.FromLTRB(CSng(Math.Floor(rect.Left * pScale)), CSng(Math.Floor(rect.Top * pScale)), CSng(Math.Ceiling(rect.Right * pScale)), CSng(Math.Ceiling(rect.Bottom * pScale))))
         result.Intersect(pixelPath)
         Return result
     End Function

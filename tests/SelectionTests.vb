@@ -18,6 +18,9 @@ Public Class SelectionTests
     <Fact>
     Public Sub ClickSelectsCtrlClickAddsAndABareClickClears()
         Using h As New Host
+            ' At 800 x 560 the view's offsets are not whole pixels, as at most sizes.
+            h.Form.ClientSize = New Size(800, 560)
+            Host.Pump()
             h.Click(h.Pt(U1.X, U1.Y))
             Assert.Equal("U1", Selected(h))
             Assert.True(Host.Near(h.PixelAt(h.Pt(U1.X, U1.Y)), Highlight))
@@ -55,6 +58,9 @@ Public Class SelectionTests
     <Fact>
     Public Sub SelectOtherStepsThroughTheItemsAtTheLastClick()
         Using h As New Host
+            ' At 800 x 560 the view's offsets are not whole pixels, as at most sizes.
+            h.Form.ClientSize = New Size(800, 560)
+            Host.Pump()
             ' T1 and T6 meet at (50, 42).
             h.Preview.SelectionFilter = clsPreview.enSelectionFilter.Traces
             Dim junction As Point = h.Pt(50, 42)
