@@ -15,12 +15,17 @@ Public Class SelectionTests
                            Function(i) If(i.RefDes <> "", i.RefDes, i.parentComponent.ID)).OrderBy(Function(n) n))
     End Function
 
+    ''' <summary>The example's form at 800 x 560, where the view's offsets are not whole pixels, as at most sizes.</summary>
+    Private Shared Function AtFractionalOffsets() As Host
+        Dim h As New Host
+        h.Form.ClientSize = New Size(800, 560)
+        Host.Pump()
+        Return h
+    End Function
+
     <Fact>
     Public Sub ClickSelectsCtrlClickAddsAndABareClickClears()
-        Using h As New Host
-            ' At 800 x 560 the view's offsets are not whole pixels, as at most sizes.
-            h.Form.ClientSize = New Size(800, 560)
-            Host.Pump()
+        Using h As Host = AtFractionalOffsets()
             h.Click(h.Pt(U1.X, U1.Y))
             Assert.Equal("U1", Selected(h))
             Assert.True(Host.Near(h.PixelAt(h.Pt(U1.X, U1.Y)), Highlight))
@@ -57,10 +62,7 @@ Public Class SelectionTests
 
     <Fact>
     Public Sub SelectOtherStepsThroughTheItemsAtTheLastClick()
-        Using h As New Host
-            ' At 800 x 560 the view's offsets are not whole pixels, as at most sizes.
-            h.Form.ClientSize = New Size(800, 560)
-            Host.Pump()
+        Using h As Host = AtFractionalOffsets()
             ' T1 and T6 meet at (50, 42).
             h.Preview.SelectionFilter = clsPreview.enSelectionFilter.Traces
             Dim junction As Point = h.Pt(50, 42)
