@@ -197,6 +197,7 @@ Partial Public Class clsPreview
                 End If
             Case enPanMode.enZoomWin
                 If e.Button = Windows.Forms.MouseButtons.Left Then
+                    If OnScreenDC IsNot Nothing Then OnScreenDC.Dispose()
                     OnScreenDC = Me.CreateGraphics()
                     'Restore underlying image
                     If PreviewBitmap IsNot Nothing Then
@@ -209,15 +210,15 @@ Partial Public Class clsPreview
                     zWinY2 = e.Y
                     If xSel > 0 Then
                         If ySel > 0 Then
-                            Me.CreateGraphics().DrawRectangle(ZoomPen, zWinX1, zWinY1, xSel, ySel)
+                            OnScreenDC.DrawRectangle(ZoomPen, zWinX1, zWinY1, xSel, ySel)
                         Else
-                            Me.CreateGraphics().DrawRectangle(ZoomPen, zWinX1, zWinY2, xSel, -ySel)
+                            OnScreenDC.DrawRectangle(ZoomPen, zWinX1, zWinY2, xSel, -ySel)
                         End If
                     Else
                         If ySel > 0 Then
-                            Me.CreateGraphics().DrawRectangle(ZoomPen, zWinX2, zWinY1, -xSel, ySel)
+                            OnScreenDC.DrawRectangle(ZoomPen, zWinX2, zWinY1, -xSel, ySel)
                         Else
-                            Me.CreateGraphics().DrawRectangle(ZoomPen, zWinX2, zWinY2, -xSel, -ySel)
+                            OnScreenDC.DrawRectangle(ZoomPen, zWinX2, zWinY2, -xSel, -ySel)
                         End If
                     End If
                 End If
@@ -662,7 +663,8 @@ Partial Public Class clsPreview
                         For nInstIdx As Integer = 0 To SelectedInstances.Count - 1
                             inst = SelectedInstances.Keys(nInstIdx)
                             inode = inst.Tag
-                            Integer.TryParse(inode.Tag.ToString.Split(",")(0), nRefDesSmallest)
+                            ' An item with no tree node counts as 1 or less, as in the single branch.
+                            If inode IsNot Nothing Then Integer.TryParse(inode.Tag.ToString.Split(",")(0), nRefDesSmallest)
                             If nRefDesSmallest > 1 Then
                                 Enable = True
                                 Exit For
@@ -853,8 +855,9 @@ Partial Public Class clsPreview
         Dim rx2 As Double
         Dim ry2 As Double
 
-        ' A 360 rotation returns with every argument unchanged.
-        If RotationAngle = 360 Then Return
+        ' A 360 rotation in the top view returns with every argument unchanged. The bottom view
+        ' still mirrors it below.
+        If RotationAngle = 360 AndAlso TopView Then Return
 
         ' Degrees are converted to radians for a counterclockwise rotation about the origin. For
         ' example, at 90 degrees the point (1, 0) becomes (0, 1).

@@ -370,6 +370,7 @@ Partial Public Class clsPreview
                 End If
             End If
         End If
+        g.Dispose()
     End Sub
 
     Private Sub mouseUpTimer_Tick(ByVal sender As Object, ByVal e As System.EventArgs) Handles mouseUpTimer.Tick

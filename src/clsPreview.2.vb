@@ -89,6 +89,7 @@ Partial Public Class clsPreview
     Sub PutPreviewOnScreen()
         Try
             If PreviewGraphics IsNot Nothing Then PreviewGraphics.Dispose()
+            If PreviewBitmap IsNot Nothing Then PreviewBitmap.Dispose()
             PreviewBitmap = New System.Drawing.Bitmap(Me.Width, Me.Height)
             PreviewGraphics = System.Drawing.Graphics.FromImage(PreviewBitmap)
 
@@ -131,6 +132,7 @@ Partial Public Class clsPreview
 
             ' The result goes straight to the control's surface rather than through Paint, so it
             ' stays only until the next time this runs.
+            If OnScreenDC IsNot Nothing Then OnScreenDC.Dispose()
             OnScreenDC = Me.CreateGraphics
 
             OnScreenDC.DrawImage(PreviewBitmap, 0, 0)

@@ -26,10 +26,12 @@ Partial Public Class clsPreview
         Dim k As Integer
         Dim ExtrudeID As Integer
         Dim nodeType As String
-        Dim selMinX As Double
-        Dim selMaxX As Double
-        Dim selMinY As Double
-        Dim selMaxY As Double
+        ' The sel values stay NaN until the first item of a shown kind sets them.
+        Dim selMinX As Double = Double.NaN
+        Dim selMaxX As Double = Double.NaN
+        Dim selMinY As Double = Double.NaN
+        Dim selMaxY As Double = Double.NaN
+        Dim nMerged As Integer = 0
         Dim instMinX As Double
         Dim instMaxX As Double
         Dim instMinY As Double
@@ -39,10 +41,9 @@ Partial Public Class clsPreview
         Dim Border As Double
         Dim onTop As Boolean = True
 
-        ' The extent of every selected item is merged into MinX..MaxY. With no selected items the
-        ' loop does nothing, and the margin is added to the extents already stored. An item of a
-        ' hidden kind, or one with cptID 0, keeps the sel values from the previous item, and those
-        ' are merged again.
+        ' The extent of every selected item is merged into MinX..MaxY. An item of a hidden kind, or
+        ' one with cptID 0, keeps the sel values from the previous item, and those are merged
+        ' again; before the first shown item they are NaN and nothing is merged.
         For i = 0 To objRevisions.nSelectedItems - 1
             RevisionID = objRevisions.selectedItems(i).revisionID
             nodeType = objRevisions.selectedItems(i).nodeType
@@ -282,8 +283,9 @@ Partial Public Class clsPreview
                 selMaxY = selMinY
                 selMinY = temp
             End If
-            ' The first item seeds the combined extent; later items can only widen it.
-            If i = 0 Then
+            ' The first shown item seeds the combined extent; later items can only widen it.
+            If Not Double.IsNaN(selMinX) Then nMerged += 1
+            If nMerged = 1 Then
                 MinX = selMinX
                 MinY = selMinY
                 MaxX = selMaxX
@@ -295,6 +297,8 @@ Partial Public Class clsPreview
                 If selMaxY > MaxY Then MaxY = selMaxY
             End If
         Next
+        ' With no item of a shown kind there is nothing to zoom to, and the view stays as it is.
+        If nMerged = 0 Then Return False
         ' Adds 4% of the width and height on each side. A width of 100 gives Margin 4, so the view
         ' spans MinX - 4 to MaxX + 4.
         Margin = (MaxX - MinX) * 0.04

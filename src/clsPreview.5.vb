@@ -114,8 +114,10 @@ Partial Public Class clsPreview
                     cwOPT.clsOptions.Instance.GetGeometryColour(True, cwUDT.clsBaseComponent.ComponentType.ecadtTrace,
                                                                 GraphicsInfo.R, GraphicsInfo.G, GraphicsInfo.B,
                                                                 GraphicsInfo.T)
-                    ' The plating ring uses the trace colour with a fixed 0.2 pen width.
-                    GraphicsInfo.PlatingPen = New System.Drawing.Pen(Color.FromArgb(255 - GraphicsInfo.T, GraphicsInfo.R, GraphicsInfo.G, GraphicsInfo.B), 0.2F)
+                    ' The plating ring uses the trace colour with a fixed 0.2 pen width. T is still a
+                    ' percentage here, so the ring takes the 0 to 255 conversion and fade that T gets
+                    ' below.
+                    GraphicsInfo.PlatingPen = New System.Drawing.Pen(Color.FromArgb(CInt((255 - GraphicsInfo.T * 2.55) * (1 - alphaPercent / 100)), GraphicsInfo.R, GraphicsInfo.G, GraphicsInfo.B), 0.2F)
 
                 Case cwUDT.clsBaseComponent.ComponentType.ecadtTrace
 
@@ -129,6 +131,8 @@ Partial Public Class clsPreview
                     Else
                         ExtrudeZ = (CDbl(.Shape.Extrusions(0).zMaxLayer) / CDbl(.parentobjECAD.nLayers - 1))
                     End If
+                    ' On a board of one layer (0 / 0) that layer is both the top and the bottom one.
+                    If Double.IsNaN(ExtrudeZ) Then ExtrudeZ = 0
                     ' The fraction takes that share of the remaining opacity away, so a feature on
                     ' the far layer ends at 100 and is not drawn.
                     Dim obscuredPercent As Double = ExtrudeZ * CDbl((100 - GraphicsInfo.T))                     'Work out % obscured 
@@ -148,6 +152,7 @@ Partial Public Class clsPreview
                     Else
                         ExtrudeZ = (CDbl(.Shape.Extrusions(0).zMaxLayer) / CDbl(.parentobjECAD.nLayers - 1))
                     End If
+                    If Double.IsNaN(ExtrudeZ) Then ExtrudeZ = 0
                     Dim obscuredPercent As Double = ExtrudeZ * CDbl((100 - GraphicsInfo.T))                     'Work out % obscured 
                     Dim visiblePercent As Double = CDbl(GraphicsInfo.T) + obscuredPercent                       '% visible
                     GraphicsInfo.T = CByte(visiblePercent)
@@ -544,7 +549,7 @@ Partial Public Class clsPreview
                             Case Else
                                 ' Any other segment type is drawn as a full circle of the
                                 ' segment's Diameter, centred on its start point.
-                                Radius = CSng((bComp.Shape.Extrusions(extrudeNo).LineSegments(LineSegmentNo).Diameter) / 2)
+                                Radius = CSng((lineSegment(LineSegmentNo).Diameter) / 2)
                                 tempGP.AddEllipse(CSng(X1 - Radius), CSng(Y1 - Radius), CSng(Radius * 2), CSng(Radius * 2))
                         End Select
                     Next
@@ -623,11 +628,12 @@ Partial Public Class clsPreview
     ''' rectangle of about one pixel that does not cover whole pixels: the rectangle is widened to them.
     ''' </summary>
     Private Function ClipPathRegion(ByVal path As GraphicsPath, ByVal rect As RectangleF) As Region
-        Dim pixelPath As GraphicsPath = CType(path.Clone, GraphicsPath)
-        pixelPath.Transform(New Matrix(pScale, 0, 0, pScale, 0, 0))
-        Dim result As New Region(RectangleF.FromLTRB(CSng(Math.Floor(rect.Left * pScale)), CSng(Math.Floor(rect.Top * pScale)), CSng(Math.Ceiling(rect.Right * pScale)), CSng(Math.Ceiling(rect.Bottom * pScale))))
-        result.Intersect(pixelPath)
-        Return result
+        Using pixelPath As GraphicsPath = CType(path.Clone, GraphicsPath), scale As New Matrix(pScale, 0, 0, pScale, 0, 0)
+            pixelPath.Transform(scale)
+            Dim result As New Region(RectangleF.FromLTRB(CSng(Math.Floor(rect.Left * pScale)), CSng(Math.Floor(rect.Top * pScale)), CSng(Math.Ceiling(rect.Right * pScale)), CSng(Math.Ceiling(rect.Bottom * pScale))))
+            result.Intersect(pixelPath)
+            Return result
+        End Using
     End Function
 
     Private Function CompareBounds(ByVal rect1 As RectangleF, ByVal rect2 As RectangleF, ByVal tolerance As Single) As Boolean

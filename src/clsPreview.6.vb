@@ -76,10 +76,14 @@ Partial Public Class clsPreview
                 ' at or below 0. bottomGfx, passed through GetZHeight, lets an item match in
                 ' either view.
                 If (((zHeight > 0) And (TopView = True)) Or ((zHeight <= 0) And (TopView = False)) Or (bottomGfx = True)) Then
+                    theRegion.Dispose()
+                    bitMapGfx.Dispose()
                     Return newDic
                 End If
             End If
+            theRegion.Dispose()
         Next
+        bitMapGfx.Dispose()
 
         ' DictionaryEntry is a structure, so Nothing returns an entry whose Key and Value are
         ' both Nothing.
@@ -402,6 +406,7 @@ Partial Public Class clsPreview
 
 
         If FilterToolGraphics IsNot Nothing Then FilterToolGraphics.Dispose()
+        If FilterToolBitmap IsNot Nothing Then FilterToolBitmap.Dispose()
         FilterToolBitmap = New Bitmap(Me.Width, compIcon.Height)
         FilterToolGraphics = Graphics.FromImage(FilterToolBitmap)
 

@@ -478,29 +478,29 @@ Partial Public Class clsPreview
                                 Dim BrdColor As System.Drawing.Color
                                 BrdColor = System.Drawing.Color.FromArgb(c1, c4, c3, c2)
 
-                                Dim flattenedImage As System.Drawing.Bitmap
                                 ' Works on a copy so that TracesBitmap, the on-screen layer, keeps
                                 ' its transparent background.
-                                flattenedImage = New Bitmap(TracesBitmap)
-                                ' GetPixel and SetPixel run once for each pixel, so the cost grows
-                                ' with the area. An 800 x 600 image takes 480,000 reads.
-                                For x As Integer = 0 To flattenedImage.Width - 1
-                                    For y As Integer = 0 To flattenedImage.Height - 1
-                                        Dim pixelColor As Color
-                                        pixelColor = flattenedImage.GetPixel(x, y)
-                                        ' Alpha is not tested. Fully transparent black, which is
-                                        ' how a new Bitmap starts out in undrawn areas, becomes
-                                        ' board colour. Any trace pixel drawn in pure black
-                                        ' becomes board colour as well.
-                                        If pixelColor.R = 0 And pixelColor.G = 0 And pixelColor.B = 0 Then
-                                            flattenedImage.SetPixel(x, y, BrdColor)
-                                        End If
+                                Using flattenedImage As New Bitmap(TracesBitmap)
+                                    ' GetPixel and SetPixel run once for each pixel, so the cost grows
+                                    ' with the area. An 800 x 600 image takes 480,000 reads.
+                                    For x As Integer = 0 To flattenedImage.Width - 1
+                                        For y As Integer = 0 To flattenedImage.Height - 1
+                                            Dim pixelColor As Color
+                                            pixelColor = flattenedImage.GetPixel(x, y)
+                                            ' Alpha is not tested. Fully transparent black, which is
+                                            ' how a new Bitmap starts out in undrawn areas, becomes
+                                            ' board colour. Any trace pixel drawn in pure black
+                                            ' becomes board colour as well.
+                                            If pixelColor.R = 0 And pixelColor.G = 0 And pixelColor.B = 0 Then
+                                                flattenedImage.SetPixel(x, y, BrdColor)
+                                            End If
+                                        Next
                                     Next
-                                Next
-                                ' If Save fails, for example because the folder does not exist,
-                                ' the exception leaves DrawTraces. TracesChanged then stays True
-                                ' even though TracesBitmap has already been replaced.
-                                flattenedImage.Save(topTracesBMP, System.Drawing.Imaging.ImageFormat.Bmp)
+                                    ' If Save fails, for example because the folder does not exist,
+                                    ' the exception leaves DrawTraces. TracesChanged then stays True
+                                    ' even though TracesBitmap has already been replaced.
+                                    flattenedImage.Save(topTracesBMP, System.Drawing.Imaging.ImageFormat.Bmp)
+                                End Using
                             End If
                         End If
                     End If
@@ -519,18 +519,18 @@ Partial Public Class clsPreview
                                 Dim BrdColor As System.Drawing.Color
                                 BrdColor = System.Drawing.Color.FromArgb(c1, c4, c3, c2)
 
-                                Dim flattenedImage As System.Drawing.Bitmap
-                                flattenedImage = New Bitmap(TracesBitmap)
-                                For x As Integer = 0 To flattenedImage.Width - 1
-                                    For y As Integer = 0 To flattenedImage.Height - 1
-                                        Dim pixelColor As Color
-                                        pixelColor = flattenedImage.GetPixel(x, y)
-                                        If pixelColor.R = 0 And pixelColor.G = 0 And pixelColor.B = 0 Then
-                                            flattenedImage.SetPixel(x, y, BrdColor)
-                                        End If
+                                Using flattenedImage As New Bitmap(TracesBitmap)
+                                    For x As Integer = 0 To flattenedImage.Width - 1
+                                        For y As Integer = 0 To flattenedImage.Height - 1
+                                            Dim pixelColor As Color
+                                            pixelColor = flattenedImage.GetPixel(x, y)
+                                            If pixelColor.R = 0 And pixelColor.G = 0 And pixelColor.B = 0 Then
+                                                flattenedImage.SetPixel(x, y, BrdColor)
+                                            End If
+                                        Next
                                     Next
-                                Next
-                                flattenedImage.Save(bottomTracesBMP, System.Drawing.Imaging.ImageFormat.Bmp)
+                                    flattenedImage.Save(bottomTracesBMP, System.Drawing.Imaging.ImageFormat.Bmp)
+                                End Using
                             End If
                         End If
                     End If

@@ -425,7 +425,7 @@ Partial Public Class clsPreview
                         If objRevisions.objECAD.Layers(j).visible = True And (Not IsNothing(objExtrusions)) Then
 
                             If objExtrusions(i).zMinDef <> eLayerDef.NotDefined And objExtrusions(i).zMaxDef <> eLayerDef.NotDefined Then
-                                If objExtrusions(i).zMinLayer = j And objExtrusions(i).zMinLayer >= j Then
+                                If objExtrusions(i).zMinLayer <= j And objExtrusions(i).zMaxLayer >= j Then
                                     lInBounds = True : Exit For
                                 End If
 

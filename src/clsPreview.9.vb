@@ -124,9 +124,9 @@ Partial Public Class clsPreview
 
                     '----- Component edge colour -----
                     cwOPTDEF.clsOptions.Instance.GetGeometryColour(True, clsBaseComponent.ComponentType.typFourPlaneScanfunction, ColourRed, ColourGreen, ColourBlue, ColourTrans)
-                    ' ColourTrans is still a 0-100 percentage here, not the 0-255 scale, so 40%
-                    ' gives alpha 215. The 0.2 width is fixed and ignores scFnThick.
-                    scFnPen = New Drawing.Pen(Color.FromArgb(255 - ColourTrans, ColourRed, ColourGreen, ColourBlue), 0.2)
+                    ' ColourTrans is still a 0-100 percentage here, so it is scaled to 0-255: 40%
+                    ' gives alpha 153. The 0.2 width is fixed and ignores scFnThick.
+                    scFnPen = New Drawing.Pen(Color.FromArgb(255 - ColourTrans * 2.55, ColourRed, ColourGreen, ColourBlue), 0.2)
 
                 Case clsBaseComponent.ComponentType.typFourPlaneScanfunction
 
@@ -146,6 +146,8 @@ Partial Public Class clsPreview
                     Else
                         fadefactor = (objBaseComponentIn.Shape.Extrusions(0).zMaxLayer) / (objBaseComponentIn.parentobjECAD.nLayers - 1) 'for bottom
                     End If
+                    ' One layer (0 / 0) is both the top and the bottom layer.
+                    If Double.IsNaN(fadefactor) Then fadefactor = 0
                     ' The fade spans from the option transparency up to fully transparent. For
                     ' example, 20 + 0.75*80 = 80. The result is rounded into a Byte.
                     ColourTrans = ColourTrans + fadefactor * delzpercent
@@ -166,6 +168,7 @@ Partial Public Class clsPreview
                     Else
                         fadefactor = (objBaseComponentIn.Shape.Extrusions(0).zMaxLayer) / (objBaseComponentIn.parentobjECAD.nLayers - 1) 'for bottom
                     End If
+                    If Double.IsNaN(fadefactor) Then fadefactor = 0
                     ColourTrans = ColourTrans + fadefactor * delzpercent
                     If ColourTrans = 100 Then
                         Exit Sub 'dont draw component if fade = 100
@@ -382,11 +385,11 @@ Partial Public Class clsPreview
                             Dim ExtrudeZmin As Double
                             Dim ExtrudeZmax As Double
 
-                            'If extrusion defined in layers, only check if the layer number matches, otherwise check extent.
+                            'If extrusion defined in layers, only check if the layer lies in its layer range, otherwise check extent.
 
                             If segments(ctr).zMinDef And segments(ctr).zMaxDef Then
-                                If segments(ctr).zMinLayer = layer Then
-                                    If segments(ctr).zMinLayer >= layer Then
+                                If segments(ctr).zMinLayer <= layer Then
+                                    If segments(ctr).zMaxLayer >= layer Then
                                         Layervisible = True
                                         Exit For
                                     End If
@@ -695,8 +698,9 @@ nextlayer:
                 End If
 
                 segments = objComponent.Shape.Extrusions
+                ' The refdes shows when any extrusion is on a visible layer.
+                Layervisible = False
                 For ctr = 0 To objComponent.Shape.nExtrusions - 1
-                    Layervisible = False
                     'If type extrussion then ok
                     If objRevisions.objECAD.nVisibleLayers = objRevisions.objECAD.nLayers Then
                         Layervisible = True
@@ -709,11 +713,11 @@ nextlayer:
                                 Dim ExtrudeZmin As Double
                                 Dim ExtrudeZmax As Double
 
-                                'If extrusion defined in layers, only check if the layer number matches, otherwise check extent.
+                                'If extrusion defined in layers, only check if the layer lies in its layer range, otherwise check extent.
 
                                 If segments(ctr).zMinDef And segments(ctr).zMaxDef Then
-                                    If segments(ctr).zMinLayer = layer Then
-                                        If segments(ctr).zMinLayer >= layer Then
+                                    If segments(ctr).zMinLayer <= layer Then
+                                        If segments(ctr).zMaxLayer >= layer Then
                                             Layervisible = True
                                             Exit For
                                         End If

@@ -341,6 +341,7 @@ Partial Public Class clsPreview
         ' minus that becomes the alpha, e.g. 40 gives 102 and an alpha of 153. A value above 100
         ' does not fit in a Byte and the conversion fails.
         A = CType(A * 2.55, Byte)
+        If BackGroundBrush IsNot Nothing Then BackGroundBrush.Dispose()
         BackGroundBrush = New SolidBrush(Color.FromArgb(255 - A, R, G, B))
 
         clsOptions.Instance.PreviewHighlight(R, G, B, A)
@@ -348,8 +349,10 @@ Partial Public Class clsPreview
         ' Same percentage to alpha conversion as the background, so the highlight fill and outline
         ' share one opacity.
         A = CType(A * 2.55, Byte)
+        If HighlightBrush IsNot Nothing Then HighlightBrush.Dispose()
         HighlightBrush = New SolidBrush(Color.FromArgb(255 - A, R, G, B))
 
+        If HighlightPen IsNot Nothing Then HighlightPen.Dispose()
         HighlightPen = New Pen(Color.FromArgb(255 - A, R, G, B), 0.5)
         ' Round joins keep the corners of thick highlight outlines from showing sharp spikes.
         HighlightPen.LineJoin = LineJoin.Round

@@ -87,6 +87,17 @@ Public Class RevisionTests
             h.Click(h.Pt(NewU1.X, NewU1.Y))
             Assert.True(h.Menu("mnuProperties").Available)
             Assert.False(h.Menu("mnuFilterOut").Available Or h.Menu("mnuFilterIn").Available Or h.Menu("mnuBuildInCAD").Available)
+            ' U1 of the first revision with D1, which has no node in the host's tree: both can be filtered and built.
+            CType(h.Form.Revisions.latest.objECAD.Boards(0).Components(0).Instances(0).Tag, TreeNode).Tag = "1,U1"
+            h.Form.Revisions.latest.objECAD.Boards(0).Components(2).Instances(0).Tag = Nothing
+            Host.XDo("keydown Control_L")
+            Try
+                h.Click(h.Pt(15, 18))
+            Finally
+                Host.XDo("keyup Control_L")
+            End Try
+            Assert.Equal(2, h.Preview.SelectedInstances.Count)
+            Assert.True(h.Menu("mnuFilterOut").Enabled And h.Menu("mnuFilterOut").Available And h.Menu("mnuBuildInCAD").Enabled)
         End Using
     End Sub
 End Class

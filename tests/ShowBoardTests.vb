@@ -46,6 +46,16 @@ Public Class ShowBoardTests
             Next
             Assert.True(CountNear(b, h.Pt(30, 40), 12, Color.Yellow) > 20, "U1's reference designator")
             Assert.True(CountNear(b, h.Pt(43, 61.5), 30, Color.Black) > 50, "the note")
+            ' A trace colour half transparent: the plating ring is half that colour over its black edge.
+            clsOptions.Instance.GeometryColours(clsBaseComponent.ComponentType.trace) = Color.FromArgb(128, 210, 120, 50)
+            Try
+                h.Form.Revisions.AddSelectedItem(0, "PH", 1, 0, 0)
+                h.Preview.ZoomToSelection()
+                h.ZoomedTo(81.4, 59.4, 82.6, 60.6)
+                Assert.True(Host.Near(h.PixelAt(h.Pt(82.6, 60)), Color.FromArgb(105, 60, 25)), h.PixelAt(h.Pt(82.6, 60)).ToString)
+            Finally
+                clsOptions.Instance.GeometryColours(clsBaseComponent.ComponentType.trace) = Color.FromArgb(255, 210, 120, 50)
+            End Try
         End Using
     End Sub
 
@@ -96,6 +106,22 @@ Public Class ShowBoardTests
             Assert.False(Host.Near(faded, Component) OrElse Host.Near(faded, Board, 4), "filtered out and shown: faded")
             h.Preview.ShowFiltered(False, True)
             Assert.True(Host.Near(h.PixelAt(h.Pt(34, 44)), Board), "filtered out and hidden")
+            ' V1 given by its layers, bottom copper to top copper, shows while any of them does.
+            h.Form.Revisions.objECAD.Boards(0).Vias(0).Shape.Extrusions(0).zMinDef = eLayerDef.Layer
+            h.Form.Revisions.objECAD.Boards(0).Vias(0).Shape.Extrusions(0).zMaxDef = eLayerDef.Layer
+            h.Form.Revisions.objECAD.Layers(BoardViewer.SampleBoard.BottomCopper).visible = False
+            h.Preview.DrawPreview()
+            Assert.True(Host.Near(h.PixelAt(h.Pt(45, 30)), Color.FromArgb(208, 127, 53)), "V1")
+            ' A board of one layer: that layer is both the top and the bottom one.
+            h.Form.Revisions.objECAD.Layers = {New clsLayer With {.zMin = 0, .zMax = 1.6}}
+            For Each trace As clsBaseComponent In h.Form.Revisions.objECAD.Boards(0).Traces
+                For Each e As clsExtrusion In trace.Shape.Extrusions
+                    e.zMinLayer = 0
+                    e.zMaxLayer = 0
+                Next
+            Next
+            h.Preview.DrawPreview()
+            Assert.True(Host.Near(h.PixelAt(h.Pt(45.5, 42)), Color.FromArgb(210, 120, 50)), "top trace")
         End Using
     End Sub
 
@@ -112,6 +138,14 @@ Public Class ShowBoardTests
             Assert.True(Host.Near(h.PixelAt(h.Pt(5, 5, False)), Background), "holes show from both sides")
             Assert.False(h.Menu("mnuBottomView").Enabled)
             Assert.True(h.Menu("mnuTopView").Enabled)
+            ' C1 reaching out one side of its origin: a whole turn draws it as no turn does.
+            Dim c1 As clsBaseComponent = h.Form.Revisions.objECAD.Boards(0).Components(3)
+            c1.Shape.Extrusions(0).LineSegments = BoardViewer.SampleBoard.Rect(0, -1.5, 6, 1.5)
+            h.Preview.DrawPreview()
+            Dim unturned As Color() = {h.PixelAt(h.Pt(47, 21, False)), h.PixelAt(h.Pt(53, 21, False))}
+            c1.Instances(0).Rotation = 360
+            h.Preview.DrawPreview()
+            Assert.Equal(unturned, {h.PixelAt(h.Pt(47, 21, False)), h.PixelAt(h.Pt(53, 21, False))})
         End Using
     End Sub
 
