@@ -226,6 +226,7 @@ Partial Public Class clsPreview
                 If e.Button = Windows.Forms.MouseButtons.Left Then
                     Dim OS_G As Graphics = Nothing
                     Dim PB_DC As Bitmap = Nothing
+                    If OnScreenDC IsNot Nothing Then OnScreenDC.Dispose()
                     OnScreenDC = Me.CreateGraphics()
                     'Restore underlying image
                     If PreviewBitmap IsNot Nothing Then
@@ -277,6 +278,8 @@ Partial Public Class clsPreview
                         OS_G.Dispose()
                         PB_DC.Dispose()
                         GC.Collect()
+                    Else
+                        OS_G.Dispose()
                     End If
                 End If
         End Select
@@ -408,6 +411,7 @@ Partial Public Class clsPreview
                 SelStartY = StartY
             End If
 
+            If OnScreenDC IsNot Nothing Then OnScreenDC.Dispose()
             OnScreenDC = Me.CreateGraphics()
             ' The previous selection is always cleared first, so each drag window replaces the
             ' selection rather than adding to it.

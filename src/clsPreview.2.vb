@@ -82,6 +82,7 @@ Partial Public Class clsPreview
     End Sub
 
     Sub PutFilterToolsOnScreen()
+        If OnScreenDC IsNot Nothing Then OnScreenDC.Dispose()
         OnScreenDC = Me.CreateGraphics
         OnScreenDC.DrawImage(FilterToolBitmap, 0, 0)
     End Sub
@@ -179,6 +180,7 @@ Partial Public Class clsPreview
                 ' PreviewBitmap now has paper size. A later DrawPreview(True) will not exit early
                 ' unless the control happens to match that size.
                 If PreviewGraphics IsNot Nothing Then PreviewGraphics.Dispose()
+                If PreviewBitmap IsNot Nothing Then PreviewBitmap.Dispose()
                 PreviewBitmap = New System.Drawing.Bitmap(PaperWidth, PaperHeight)
                 PreviewGraphics = System.Drawing.Graphics.FromImage(PreviewBitmap)
 

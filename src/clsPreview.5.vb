@@ -109,6 +109,7 @@ Partial Public Class clsPreview
                     GraphicsInfo.bgT = CByte(GraphicsInfo.bgT + (255 - GraphicsInfo.bgT) * _
                                                  (alphaPercent / 100))                                           'Fade
                     ' Colour alpha is opacity, so the transparency value is inverted.
+                    DisposeDrawTool(CutBackGroundBrush)
                     CutBackGroundBrush = New SolidBrush(Color.FromArgb(255 - GraphicsInfo.bgT, GraphicsInfo.bgR, GraphicsInfo.bgG, GraphicsInfo.bgB))
 
                     cwOPT.clsOptions.Instance.GetGeometryColour(True, cwUDT.clsBaseComponent.ComponentType.ecadtTrace,
@@ -146,6 +147,7 @@ Partial Public Class clsPreview
                     End If
 
                 Case cwUDT.clsBaseComponent.ComponentType.ecadtFilledArea
+                    DisposeDrawTool(CutBackGroundBrush)
                     CutBackGroundBrush = New SolidBrush(Color.Transparent)                                      'avoids the background to be 'cut' on top of the feature
                     If TopView Then                                                                             'Work out % of viewing level
                         ExtrudeZ = (1 - (CDbl(.Shape.Extrusions(0).zMaxLayer) / CDbl(.parentobjECAD.nLayers - 1)))                         '0 = on bottom layer 1 = on top layer
@@ -673,7 +675,7 @@ Partial Public Class clsPreview
     Private Function FindDictionaryEntriesFromPaths(ByVal rect As RectangleF, ByVal pathTable As Hashtable, Optional ByVal checkBounds As Boolean = False) As DictionaryEntry()
         Dim result() As DictionaryEntry = Nothing
         Dim resultCount As Integer = 0
-        Dim r As Region
+        Dim r As Region = Nothing
         Dim g As Graphics = Nothing
         Dim gPath As GraphicsPath
         Dim bounds As RectangleF
@@ -689,10 +691,15 @@ Partial Public Class clsPreview
             For Each dictEntry In pathTable
                 inst = CType(dictEntry.Key, cwUDT.clsInstance)
                 gPath = CType(dictEntry.Value, GraphicsPath)
+                If r IsNot Nothing Then r.Dispose()
                 r = ClipPathRegion(gPath, rect)
                 ' The whole feature's bounds are taken from the whole path, clipped to its own
                 ' bounds, because r holds only the overlap with rect.
-                If Me.SelectionType = enSelectionType.Area Then bounds = ClipPathRegion(gPath, gPath.GetBounds).GetBounds(g)
+                If Me.SelectionType = enSelectionType.Area Then
+                    Using whole As Region = ClipPathRegion(gPath, gPath.GetBounds)
+                        bounds = whole.GetBounds(g)
+                    End Using
+                End If
                 ' With checkBounds the only test is whether any part of the path's bounding box
                 ' falls inside rect. No side or area filter is applied.
                 If (checkBounds) Then
@@ -702,6 +709,7 @@ Partial Public Class clsPreview
                         result(resultCount) = dictEntry
                         resultCount += 1
                     End If
+                    region2.Dispose()
                 Else
                     If r.IsEmpty(g) Then Continue For
                     ' For area selection a feature is kept only when its clipped area is within
@@ -722,6 +730,9 @@ Partial Public Class clsPreview
                 End If
             Next
         Catch ex As Exception
+        Finally
+            If r IsNot Nothing Then r.Dispose()
+            If g IsNot Nothing Then g.Dispose()
         End Try
         ' An exception ends the search and returns whatever was collected so far. Nothing means no
         ' match or no table.

@@ -277,7 +277,9 @@ Partial Public Class clsPreview
                             bmpIcon.Height,
                             GraphicsUnit.Pixel,
                             imgAttribute)
+                imgAttribute.Dispose()
             End Using
+            bmpIcon.Dispose()
 
             Return bmpNew
         Catch ex As Exception
@@ -546,6 +548,7 @@ Partial Public Class clsPreview
                 ScaleGraphics(ComponentsGraphics)
 
                 If RefDesGraphics IsNot Nothing Then RefDesGraphics.Dispose()
+                If RefDesBitmap IsNot Nothing Then RefDesBitmap.Dispose()
                 RefDesBitmap = New Bitmap(BitmapWidth, BitmapHeight)
                 RefDesGraphics = Graphics.FromImage(RefDesBitmap)
 

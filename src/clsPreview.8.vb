@@ -257,6 +257,14 @@ Partial Public Class clsPreview
 
     End Function
 
+    ''' <summary>
+    ''' Disposes a brush or pen of the last draw before it is replaced. The shared highlight brush
+    ''' and pen, which a selected item's draw hands on, are left alone.
+    ''' </summary>
+    Private Sub DisposeDrawTool(ByVal tool As IDisposable)
+        If tool IsNot Nothing AndAlso tool IsNot HighlightBrush AndAlso tool IsNot HighlightPen Then tool.Dispose()
+    End Sub
+
     Private Sub DrawBaseComponent2(ByRef objBaseComponentIn As clsBaseComponent, ByVal InstanceNo As Integer, ByVal ExtrudeNo As Integer, ByVal Highlight As Boolean, ByVal DrawAnimated As Boolean, ByVal GraphicsIn As Graphics, Optional ByVal objInstance As clsInstance = Nothing)
 
         Dim PathIn As GraphicsPath = New GraphicsPath()
@@ -301,6 +309,7 @@ Partial Public Class clsPreview
             ' Converts the background transparency from a percentage to 0–255. For example, 40
             ' becomes 102, which gives a brush alpha of 255 − 102 = 153.
             CGI.bgT = CGI.bgT * 2.55
+            DisposeDrawTool(CutBackGroundBrush)
             CutBackGroundBrush = New SolidBrush(Color.FromArgb(CInt(255 - CGI.bgT), CGI.bgR, CGI.bgG, CGI.bgB))
 
             clsOptions.Instance.GetGeometryColour(True, objBaseComponentIn.Type, CGI.R, CGI.G, CGI.B, CGI.T)
@@ -377,9 +386,11 @@ Partial Public Class clsPreview
 
             ' T is a 0–255 transparency, so alpha is its complement. For example, T = 150 gives
             ' alpha 105.
+            DisposeDrawTool(ComponentBrush)
             ComponentBrush = New SolidBrush(Color.FromArgb(255 - CGI.T, CGI.R, CGI.G, CGI.B))
 
 
+            DisposeDrawTool(ComponentPen)
             ComponentPen = New Pen(Color.FromArgb(255 - CGI.T, CGI.R, CGI.G, CGI.B), CGI.PenWidth)
 
             SelectedBrush = HighlightBrush
@@ -617,18 +628,24 @@ Partial Public Class clsPreview
 
                                     ' Filtered traces are drawn as a thin grey line at alpha 100
                                     ' of 255.
-                                    g.DrawPath(New Pen(Color.FromArgb(100, 192, 192, 192), 0.2), PathIn)
+                                    Using filteredPen As New Pen(Color.FromArgb(100, 192, 192, 192), 0.2)
+                                        g.DrawPath(filteredPen, PathIn)
+                                    End Using
                                 Else
                                     ' A black underlay is drawn first, then the plating pen on
                                     ' top.
-                                    g.DrawPath(New Pen(Color.Black, 0.3), PathIn)
+                                    Using underlayPen As New Pen(Color.Black, 0.3)
+                                        g.DrawPath(underlayPen, PathIn)
+                                    End Using
                                     g.DrawPath(CGI.PlatingPen, PathIn)
                                 End If
                             Case clsBaseComponent.ComponentType.MSSTraceL, clsBaseComponent.ComponentType.StripLine
 
 
                                 If objInstance.IsFilteredOut = False And Highlight = False Then
-                                    g.DrawPath(New Pen(Color.Black, 0.05), PathIn)
+                                    Using edgePen As New Pen(Color.Black, 0.05)
+                                        g.DrawPath(edgePen, PathIn)
+                                    End Using
 
                                 End If
 
@@ -639,6 +656,7 @@ Partial Public Class clsPreview
                 End If    'lInBounds
 
             Next
+            alphaBrush.Dispose()
 
         Catch ex As Exception
 

@@ -69,6 +69,7 @@ Partial Public Class clsPreview
             ColourTrans = ColourTrans * 2.55
             ' This default cut background is rebuilt on every call. Cut-bosses, shapes and scan
             ' regions replace it below.
+            DisposeDrawTool(CutBackGroundBrush)
             CutBackGroundBrush = New SolidBrush(Color.FromArgb(255 - ColourTrans, ColourRed, ColourGreen, ColourBlue))
 
             'get default colour
@@ -120,6 +121,7 @@ Partial Public Class clsPreview
                         End If
                     End If
                     BackTrans = BackTrans + ((255 - BackTrans) * (FadeToWhite / 100))
+                    DisposeDrawTool(CutBackGroundBrush)
                     CutBackGroundBrush = New SolidBrush(Color.FromArgb(255 - BackTrans, BackRed, BackGreen, BackBlue))
 
                     '----- Component edge colour -----
@@ -159,6 +161,7 @@ Partial Public Class clsPreview
 
                 Case clsBaseComponent.ComponentType.typScanningRegion
                     ' A transparent cut brush makes cut fills of scan regions paint nothing.
+                    DisposeDrawTool(CutBackGroundBrush)
                     CutBackGroundBrush = New SolidBrush(Color.Transparent)
                     Dim fadefactor As Double
                     Dim delzpercent As Double
@@ -350,7 +353,9 @@ Partial Public Class clsPreview
             ' Byte.
             ColourTrans = ColourTrans + ((255 - ColourTrans) * (FadeToWhite / 100))
 
+            DisposeDrawTool(ComponentBrush)
             ComponentBrush = New SolidBrush(Color.FromArgb(255 - ColourTrans, ColourRed, ColourGreen, ColourBlue))   'Always use a solid brush
+            DisposeDrawTool(ComponentPen)
             ComponentPen = New Pen(Color.FromArgb(255 - ColourTrans, ColourRed, ColourGreen, ColourBlue), scFnThick)
 
             Dim DriveItemBrush As New Drawing2D.HatchBrush(Drawing2D.HatchStyle.BackwardDiagonal, ComponentBrush.Color, Color.Green)
@@ -452,11 +457,11 @@ nextlayer:
                         If objBaseComponentIn.Changed = clsInstance.InstanceChanged.CHANGE_Location And DrawAnimated Then
                             ' Each point moves by dLocation times cos(FadePercent/100 * pi/2). At
                             ' FadePercent 0 the full dLocation is added, at 50 about 0.707 of it,
-                            ' and at 100 none. The offset always comes from the first instance.
-                            startPointX = startPointX - (objBaseComponentIn.Instances(0).dLocation.Xpos * (-Math.Cos((FadePercent / 100) * Math.PI / 2)))
-                            startPointY = startPointY - (objBaseComponentIn.Instances(0).dLocation.Ypos * (-Math.Cos((FadePercent / 100) * Math.PI / 2)))
-                            endPointX = endPointX - (objBaseComponentIn.Instances(0).dLocation.Xpos * (-Math.Cos((FadePercent / 100) * Math.PI / 2)))
-                            endPointY = endPointY - (objBaseComponentIn.Instances(0).dLocation.Ypos * (-Math.Cos((FadePercent / 100) * Math.PI / 2)))
+                            ' and at 100 none. The offset is the instance's own.
+                            startPointX = startPointX - (objBaseComponentIn.Instances(InstanceNo).dLocation.Xpos * (-Math.Cos((FadePercent / 100) * Math.PI / 2)))
+                            startPointY = startPointY - (objBaseComponentIn.Instances(InstanceNo).dLocation.Ypos * (-Math.Cos((FadePercent / 100) * Math.PI / 2)))
+                            endPointX = endPointX - (objBaseComponentIn.Instances(InstanceNo).dLocation.Xpos * (-Math.Cos((FadePercent / 100) * Math.PI / 2)))
+                            endPointY = endPointY - (objBaseComponentIn.Instances(InstanceNo).dLocation.Ypos * (-Math.Cos((FadePercent / 100) * Math.PI / 2)))
                         End If
 
                         Select Case segments(ctr).LineSegments(lineSegment).segType
@@ -559,25 +564,35 @@ nextlayer:
                                     ' Filtered shapes get a faint 0.2 grey outline. Others get a
                                     ' 0.3 black outline, then the scan-function pen on top.
                                     ' scFnPen is always set for typShape.
-                                    tempObj.DrawPath(New Pen(Color.FromArgb(100, 192, 192, 192), 0.2), PathB)
+                                    Using filteredPen As New Pen(Color.FromArgb(100, 192, 192, 192), 0.2)
+                                        tempObj.DrawPath(filteredPen, PathB)
+                                    End Using
                                 Else
-                                    tempObj.DrawPath(New Pen(Color.Black, 0.3), PathB)
+                                    Using underlayPen As New Pen(Color.Black, 0.3)
+                                        tempObj.DrawPath(underlayPen, PathB)
+                                    End Using
                                     tempObj.DrawPath(scFnPen, PathB)
                                 End If
 
                             Case clsBaseComponent.ComponentType.typCutBoss, clsBaseComponent.ComponentType.typSiteRestriction
                                 If Not (objBaseComponentIn.Instances(InstanceNo).IsFilteredOut()) Then
                                     If Not Highlight Then
-                                        tempObj.DrawPath(New Pen(Color.Black, 0.05), PathB)
+                                        Using edgePen As New Pen(Color.Black, 0.05)
+                                            tempObj.DrawPath(edgePen, PathB)
+                                        End Using
                                     End If
                                 End If
                         End Select
                     End If
                 End If
             Next
+            DriveItemBrush.Dispose()
 
         Catch ex As Exception
 
+        Finally
+            PathB.Dispose()
+            If scFnPen IsNot Nothing Then scFnPen.Dispose()
         End Try
 
     End Sub
@@ -644,6 +659,7 @@ nextlayer:
                 ' BoardGraphics must already exist to measure the text. After this, Width and
                 ' Height hold the text size, not the envelope size.
                 fontsize = BoardGraphics.MeasureString(notetext, noteFont)
+                noteFont.Dispose()
 
                 RotateSegment(0, 0, Xorigin, Yorigin, 0,
                 objComponent.Instances(InstanceNo).Rotation)
@@ -837,6 +853,9 @@ nextlayer:
             GraphicsIn.FillPath(BrushA, PathB)
         Catch ex As Exception
 
+        Finally
+            PathB.Dispose()
+            If BrushA IsNot Nothing Then BrushA.Dispose()
         End Try
 
     End Sub
