@@ -667,7 +667,7 @@ Partial Public Class clsPreview
                         For nInstIdx As Integer = 0 To SelectedInstances.Count - 1
                             inst = SelectedInstances.Keys(nInstIdx)
                             inode = inst.Tag
-                            ' An item with no tree node counts as 1 or less, as in the single branch.
+                            ' An item with no tree node counts as 1 or less.
                             If inode IsNot Nothing Then Integer.TryParse(inode.Tag.ToString.Split(",")(0), nRefDesSmallest)
                             If nRefDesSmallest > 1 Then
                                 Enable = True
