@@ -103,15 +103,14 @@ Public Class HostRequestTests
             h.ZoomedTo(47, 18.5, 53, 21.5)
             Assert.Equal({False}, sides)
             Assert.True(Host.Near(h.PixelAt(h.Pt(49, 21.2, False)), Component))
-            ' Nothing selected: nothing to zoom to, and the view stays, however often it is asked.
+            ' Only an item of a hidden kind: nothing to zoom to, and the view stays.
+            h.Preview.ShowVias(False, True)
             h.Form.Revisions.ClearSelectedItems()
+            h.Form.Revisions.AddSelectedItem(0, "VA", 1, 0, 0)
             Dim corner As Color = h.PixelAt(h.Pt(47.3, 18.8, False))
-            Assert.False(h.Preview.ZoomToSelection())
             Assert.False(h.Preview.ZoomToSelection())
             Assert.Equal(corner, h.PixelAt(h.Pt(47.3, 18.8, False)))
             ' A first item of a hidden kind counts for nothing.
-            h.Preview.ShowVias(False, True)
-            h.Form.Revisions.AddSelectedItem(0, "VA", 1, 0, 0)
             h.Form.Revisions.AddSelectedItem(0, "CO", 2, 0, 0)
             h.Preview.ZoomToSelection()
             h.ZoomedTo(59, 48, 71, 52)
