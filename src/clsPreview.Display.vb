@@ -1,6 +1,8 @@
 Option Strict Off
 Option Explicit On
 
+Imports cwOPTDEF
+
 Partial Public Class clsPreview
     Inherits System.Windows.Forms.UserControl
 
@@ -360,12 +362,11 @@ Partial Public Class clsPreview
     Sub PanView(ByVal PanOn As Boolean)
 
         If PanOn Then
-            ' panMode values are 0 for none, 1 for pan, 2 for zoom and 3 for zoom window.
-            panMode = 1
+            panMode = enPanMode.enPan
             ZoomedToExtents = False
             Me.Cursor = curTranslate
         Else
-            panMode = 0
+            panMode = enPanMode.enNone
             Me.Cursor = System.Windows.Forms.Cursors.Default
         End If
 
@@ -378,11 +379,11 @@ Partial Public Class clsPreview
 
 
         If ZoomOn Then
-            panMode = 2
+            panMode = enPanMode.enPanZoom
             ZoomedToExtents = False
             Me.Cursor = curZoom
         Else
-            panMode = 0
+            panMode = enPanMode.enNone
             Me.Cursor = System.Windows.Forms.Cursors.Default
         End If
         RaiseEvent PanModeChanged(panMode)
@@ -395,7 +396,7 @@ Partial Public Class clsPreview
     Public Sub SelectWindow(ByVal selectOn As Boolean)
 
         If Not selectOn Then
-            panMode = 0
+            panMode = enPanMode.enNone
             Me.Cursor = System.Windows.Forms.Cursors.Default
         End If
         RaiseEvent PanModeChanged(panMode)
@@ -404,11 +405,11 @@ Partial Public Class clsPreview
     Sub ZoomWindow(ByVal ZoomOn As Boolean)
         Try
             If ZoomOn Then
-                panMode = 3
+                panMode = enPanMode.enZoomWin
                 ZoomedToExtents = False
                 Me.Cursor = curZoomBox
             Else
-                panMode = 0
+                panMode = enPanMode.enNone
                 Me.Cursor = System.Windows.Forms.Cursors.Default
             End If
             RaiseEvent PanModeChanged(panMode)

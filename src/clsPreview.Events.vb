@@ -76,10 +76,10 @@ Partial Public Class clsPreview
                 ' In a mode that draws a zoom window, the dash style is set and the control is
                 ' refreshed to clear any earlier rectangle.
                 Select Case panMode
-                    Case 0
+                    Case enPanMode.enNone
                         Me.Cursor = Cursors.Default
-                    Case 1
-                    Case 2
+                    Case enPanMode.enPan
+                    Case enPanMode.enPanZoom
                     Case Else
                         If e.Button = Windows.Forms.MouseButtons.Left Then
                             zWinX1 = e.X

@@ -274,7 +274,7 @@ Partial Public Class clsPreview
             ' Bitmap.GetPixel throws when e.X or e.Y lies outside the bitmap, so each hit bitmap
             ' must cover the control's client area.
             If BoardBitmap IsNot Nothing Then ChosenColour = BoardBitmap.GetPixel(e.X, e.Y)
-            If panMode = enPANMODE.Select Then
+            If panMode = enPanMode.Select Then
                 ' Screen pixels become board units, with y flipped and both divided by pScale.
                 ' Example: xTransform 100, e.X 140, pScale 4 gives panX 10. yTransform 300, e.Y
                 ' 260 gives panY 10. Bottom view mirrors x to -10.

@@ -161,7 +161,7 @@ Partial Public Class clsPreview
     Private ButtonDown As Boolean
     Private MouseY As Integer
     Private MouseX As Integer
-    Private panMode As Byte = 0
+    Private panMode As Byte = enPanMode.enNone
     Private ZoomedToExtents As Boolean = False
 
     Private lShowComponents As Boolean = True
