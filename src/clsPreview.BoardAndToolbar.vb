@@ -42,7 +42,7 @@ Partial Public Class clsPreview
     End Sub
 
     Private Function FindDictionaryEntryFromPaths(ByVal xPos As Single, ByVal yPos As Single, ByVal pathTable As Hashtable, ByVal TopView As Boolean) As DictionaryEntry
-        Dim bottomGfx As Boolean
+        Dim isHole As Boolean
         Dim newDic As New DictionaryEntry
 
         Dim gfxPath As GraphicsPath
@@ -69,13 +69,13 @@ Partial Public Class clsPreview
 
                 inst = CType(newDic.Key, clsInstance)
 
-                zHeight = GetZHeight(inst, bottomGfx)
+                zHeight = GetZHeight(inst, isHole)
 
 
                 ' Top view accepts only items with zHeight above 0, and bottom view only those
-                ' at or below 0. bottomGfx, passed through GetZHeight, lets an item match in
+                ' at or below 0. Holes and vias, which GetZHeight marks through isHole, match in
                 ' either view.
-                If (((zHeight > 0) And (TopView = True)) Or ((zHeight <= 0) And (TopView = False)) Or (bottomGfx = True)) Then
+                If (((zHeight > 0) And (TopView = True)) Or ((zHeight <= 0) And (TopView = False)) Or (isHole = True)) Then
                     theRegion.Dispose()
                     bitMapGfx.Dispose()
                     Return newDic
@@ -96,8 +96,8 @@ Partial Public Class clsPreview
         If Not objRevisions Is Nothing Then
 
             If (objRevisions.objECAD.nBoards > 0) Then
-                Dim BoreWidth As Double
-                Dim BoreHeight As Double
+                Dim BoardWidth As Double
+                Dim BoardHeight As Double
 
                 Dim bounds As RectangleF = GetBoardBounds(CType(objRevisions.objECAD.Boards(0), clsBaseComponent).Shape)
 
@@ -106,15 +106,15 @@ Partial Public Class clsPreview
                 MaxX = bounds.Right
                 MaxY = bounds.Bottom
 
-                BoreWidth = MaxX - MinX
-                BoreHeight = MaxY - MinY
+                BoardWidth = MaxX - MinX
+                BoardHeight = MaxY - MinY
 
                 ' Pads the first board's bounds by 5% on each side. A board from 0 to 100
                 ' becomes -5 to 105.
-                MinX = MinX - (BoreWidth * 0.05)
-                MinY = MinY - (BoreHeight * 0.05)
-                MaxX = MaxX + (BoreWidth * 0.05)
-                MaxY = MaxY + (BoreHeight * 0.05)
+                MinX = MinX - (BoardWidth * 0.05)
+                MinY = MinY - (BoardHeight * 0.05)
+                MaxX = MaxX + (BoardWidth * 0.05)
+                MaxY = MaxY + (BoardHeight * 0.05)
 
                 ZoomToWindow(MinX, MinY, MaxX, MaxY, CentreOnly)
             End If
@@ -134,7 +134,7 @@ Partial Public Class clsPreview
             'Displacement in terms of model units
             Dim DispX As Single, Dispy As Single
             Dim CanvasLenX As Single, CanvasLenY As Single
-            Dim CanvasCentereX As Single, CanvasCentereY As Single
+            Dim CanvasCentreX As Single, CanvasCentreY As Single
             area.Height = CanvasHeight
             area.Width = CanvasWidth
             area.X = CanvasXOrigin
@@ -142,8 +142,8 @@ Partial Public Class clsPreview
 
             CanvasLenX = area.Width
             CanvasLenY = area.Height
-            CanvasCentereX = CanvasLenX / 2
-            CanvasCentereY = CanvasLenY / 2
+            CanvasCentreX = CanvasLenX / 2
+            CanvasCentreY = CanvasLenY / 2
 
             ' With CentreOnly the current pScale is kept and only the translation is
             ' recomputed.
@@ -168,14 +168,14 @@ Partial Public Class clsPreview
             'Render in control
             If TopView Then
                 ' Bottom view mirrors x, so the centre offset changes sign.
-                xTransform = CanvasCentereX - DispX
+                xTransform = CanvasCentreX - DispX
             Else
-                xTransform = CanvasCentereX + DispX
+                xTransform = CanvasCentreX + DispX
             End If
-            yTransform = CanvasCentereY + Dispy
+            yTransform = CanvasCentreY + Dispy
 
-            xTxtTransform = CanvasLenX - (CanvasCentereX - DispX)
-            yTxtTransform = CanvasLenY - (CanvasCentereY - Dispy)
+            xTxtTransform = CanvasLenX - (CanvasCentreX - DispX)
+            yTxtTransform = CanvasLenY - (CanvasCentreY - Dispy)
 
             ' Every layer is flagged because all cached bitmaps were drawn with the old
             ' transform.

@@ -9,11 +9,11 @@ Partial Public Class clsPreview
     Sub DrawPreview(Optional ByVal checkSize As Boolean = False)
         ' The first call sets the flag before calling ShowFront, so the redraws that ShowFront
         ' triggers through ZoomExtents take the NewDrawPreview branch instead of coming back here.
-        Static DrawnOneByFar As Boolean   'When form opens we to this twice to avoid a display anomally
+        Static DrawnOnceSoFar As Boolean   'When form opens we to this twice to avoid a display anomally
         Dim CurrentTopView As Boolean = TopView
 
-        If Not DrawnOneByFar Then
-            DrawnOneByFar = True
+        If Not DrawnOnceSoFar Then
+            DrawnOnceSoFar = True
             ' On the first call the opposite view is drawn first, then the current view, giving
             ' two full redraws. TopView ends up back at its original value.
             If Not CurrentTopView Then

@@ -54,7 +54,7 @@ Partial Public Class clsPreview
         End Try
     End Sub
 
-    Private Sub ImPreview_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Click
+    Private Sub clsPreview_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Click
         RaiseEvent uMouseClick()
     End Sub
 
@@ -67,7 +67,7 @@ Partial Public Class clsPreview
     End Sub
 
 
-    Private Sub ImPreview_MouseDown(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles Me.MouseDown
+    Private Sub clsPreview_MouseDown(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles Me.MouseDown
         Select Case e.Button
             Case Windows.Forms.MouseButtons.Left
                 zWinX1 = e.X
@@ -111,7 +111,7 @@ Partial Public Class clsPreview
         End Select
     End Sub
 
-    Private Sub ImPreview_MouseMove(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles Me.MouseMove
+    Private Sub clsPreview_MouseMove(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles Me.MouseMove
         Dim deltaX As Single
         Dim deltaY As Single
         Dim xSel As Single
@@ -224,8 +224,8 @@ Partial Public Class clsPreview
                 End If
             Case enPanMode.enSelect
                 If e.Button = Windows.Forms.MouseButtons.Left Then
-                    Dim OS_G As Graphics = Nothing
-                    Dim PB_DC As Bitmap = Nothing
+                    Dim windowGraphics As Graphics = Nothing
+                    Dim windowBitmap As Bitmap = Nothing
                     If OnScreenDC IsNot Nothing Then OnScreenDC.Dispose()
                     OnScreenDC = Me.CreateGraphics()
                     'Restore underlying image
@@ -233,10 +233,10 @@ Partial Public Class clsPreview
                         ' The rectangle is drawn onto a copy of the preview bitmap and then copied
                         ' to the screen in one step. The stored PreviewBitmap stays free of the
                         ' selection window.
-                        PB_DC = CType(PreviewBitmap.Clone, Bitmap)
-                        OS_G = Graphics.FromImage(PB_DC)
+                        windowBitmap = CType(PreviewBitmap.Clone, Bitmap)
+                        windowGraphics = Graphics.FromImage(windowBitmap)
                     Else
-                        OS_G = Me.CreateGraphics
+                        windowGraphics = Me.CreateGraphics
                     End If
 
                     xSel = CSng(e.X) - zWinX1
@@ -256,30 +256,30 @@ Partial Public Class clsPreview
                     ' negative width or height.
                     If xSel > 0 Then
                         If ySel > 0 Then
-                            OS_G.FillRectangle(brSelWin, zWinX1, zWinY1, xSel, ySel)
-                            OS_G.DrawRectangle(pnSelWin, zWinX1, zWinY1, xSel, ySel)
+                            windowGraphics.FillRectangle(brSelWin, zWinX1, zWinY1, xSel, ySel)
+                            windowGraphics.DrawRectangle(pnSelWin, zWinX1, zWinY1, xSel, ySel)
                         Else
-                            OS_G.FillRectangle(brSelWin, zWinX1, zWinY2, xSel, -ySel)
-                            OS_G.DrawRectangle(pnSelWin, zWinX1, zWinY2, xSel, -ySel)
+                            windowGraphics.FillRectangle(brSelWin, zWinX1, zWinY2, xSel, -ySel)
+                            windowGraphics.DrawRectangle(pnSelWin, zWinX1, zWinY2, xSel, -ySel)
                         End If
                     Else
                         If ySel > 0 Then
-                            OS_G.FillRectangle(brSelWin, zWinX2, zWinY1, -xSel, ySel)
-                            OS_G.DrawRectangle(pnSelWin, zWinX2, zWinY1, -xSel, ySel)
+                            windowGraphics.FillRectangle(brSelWin, zWinX2, zWinY1, -xSel, ySel)
+                            windowGraphics.DrawRectangle(pnSelWin, zWinX2, zWinY1, -xSel, ySel)
                         Else
-                            OS_G.FillRectangle(brSelWin, zWinX2, zWinY2, -xSel, -ySel)
-                            OS_G.DrawRectangle(pnSelWin, zWinX2, zWinY2, -xSel, -ySel)
+                            windowGraphics.FillRectangle(brSelWin, zWinX2, zWinY2, -xSel, -ySel)
+                            windowGraphics.DrawRectangle(pnSelWin, zWinX2, zWinY2, -xSel, -ySel)
                         End If
                     End If
                     If PreviewBitmap IsNot Nothing Then
-                        OnScreenDC.DrawImage(PB_DC, 0, 0)
+                        OnScreenDC.DrawImage(windowBitmap, 0, 0)
                         ' Under Mono a Graphics finalized after its bitmap is gone crashes, so
                         ' the copy's Graphics goes first.
-                        OS_G.Dispose()
-                        PB_DC.Dispose()
+                        windowGraphics.Dispose()
+                        windowBitmap.Dispose()
                         GC.Collect()
                     Else
-                        OS_G.Dispose()
+                        windowGraphics.Dispose()
                     End If
                 End If
         End Select
@@ -334,7 +334,7 @@ Partial Public Class clsPreview
         End Try
     End Sub
 
-    Private Sub ImPreview_MouseUp(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles Me.MouseUp
+    Private Sub clsPreview_MouseUp(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles Me.MouseUp
         Dim dTemp As Double
         Dim StartX As Single
         Dim StartY As Single
@@ -475,7 +475,7 @@ Partial Public Class clsPreview
         End If
     End Sub
 
-    Private Sub ImPreview_Paint(ByVal sender As Object, ByVal e As System.Windows.Forms.PaintEventArgs) Handles Me.Paint
+    Private Sub clsPreview_Paint(ByVal sender As Object, ByVal e As System.Windows.Forms.PaintEventArgs) Handles Me.Paint
         ' Painting is suppressed while a resize is being deferred.
         If mouseUpTimer.Enabled = False Then
             OnScreenDC = e.Graphics()

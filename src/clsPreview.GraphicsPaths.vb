@@ -614,9 +614,9 @@ Partial Public Class clsPreview
         Dim returnHash As Hashtable = Nothing
         If baseArray IsNot Nothing Then
             returnHash = New Hashtable(baseArray.Length)
-            For Each obcType As cwUDT.clsBaseComponent In baseArray
-                For i As Integer = 0 To obcType.nInstances - 1
-                    returnHash.Add(obcType.Instances(i), CreateGraphicsPath(obcType.Instances(i), obcType))
+            For Each baseComponent As cwUDT.clsBaseComponent In baseArray
+                For i As Integer = 0 To baseComponent.nInstances - 1
+                    returnHash.Add(baseComponent.Instances(i), CreateGraphicsPath(baseComponent.Instances(i), baseComponent))
                 Next
             Next
         End If

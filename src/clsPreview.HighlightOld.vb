@@ -37,7 +37,7 @@ Partial Public Class clsPreview
         Dim NodeID As String = ""
         Dim CptNo As Integer = 0
         Dim InstNo As Integer = 0
-        Dim ExtuNo As Integer = 0
+        Dim ExtrudeNo As Integer = 0
 
         Dim nRevComponents As Integer = 0
         Dim bRefresh As Boolean
@@ -94,7 +94,7 @@ Partial Public Class clsPreview
                 NodeID = objRevisions.selectedItems(iItem).nodeType
                 CptNo = objRevisions.selectedItems(iItem).cptID
                 InstNo = objRevisions.selectedItems(iItem).instID
-                ExtuNo = objRevisions.selectedItems(iItem).extrudeID
+                ExtrudeNo = objRevisions.selectedItems(iItem).extrudeID
                 ' Reset for every selected item, so a hidden entity type or an unmatched node code
                 ' highlights nothing. RevComponents is not cleared and may still hold the previous
                 ' item's array; only this count keeps it from being used.
@@ -358,13 +358,13 @@ Partial Public Class clsPreview
             If bRefresh Then PutPreviewOnScreen()
 
         Catch ex As Exception
-            ' Reports the values from the last selected item reached. ExtuNo is read only for this
+            ' Reports the values from the last selected item reached. ExtrudeNo is read only for this
             ' message.
             MsgBox("Error highlighting entity. " & _
             "Node = " & NodeID & ". " & _
             "Cpt = " & CptNo & "  " & _
             "Inst = " & InstNo & ". " & _
-            "Extr = " & ExtuNo & "  " & _
+            "Extr = " & ExtrudeNo & "  " & _
             "Error: " & ex.ToString)
         End Try
     End Function

@@ -301,16 +301,16 @@ Partial Public Class clsPreview
             ' to come after it.
             TranslateForm()
 
-            Dim UnmanagedMemoryStream As MemoryStream
+            Dim cursorStream As MemoryStream
             ' Each cursor is read from an embedded cursor resource through a memory stream.
-            UnmanagedMemoryStream = New MemoryStream(My.Resources.Resource_cur.zoom_box_bw)
-            curZoomBox = New Cursor(UnmanagedMemoryStream)
+            cursorStream = New MemoryStream(My.Resources.Resource_cur.zoom_box_bw)
+            curZoomBox = New Cursor(cursorStream)
 
-            UnmanagedMemoryStream = New MemoryStream(My.Resources.Resource_cur.translate_bw)
-            curTranslate = New Cursor(UnmanagedMemoryStream)
+            cursorStream = New MemoryStream(My.Resources.Resource_cur.translate_bw)
+            curTranslate = New Cursor(cursorStream)
 
-            UnmanagedMemoryStream = New MemoryStream(My.Resources.Resource_cur.zoom_bw)
-            curZoom = New Cursor(UnmanagedMemoryStream)
+            cursorStream = New MemoryStream(My.Resources.Resource_cur.zoom_bw)
+            curZoom = New Cursor(cursorStream)
 
             ' This cursor comes from an icon resource, so it is built from the icon's handle
             ' instead of a stream.
@@ -319,10 +319,10 @@ Partial Public Class clsPreview
             ' The dash set here is what marks a crossing selection window on screen.
             CrossSelectionWindowPen.DashStyle = DashStyle.Dash
 
-        Catch error_Renamed As System.Exception
+        Catch ex As System.Exception
             ' Load errors are shown rather than thrown, so the control is still created. Any
             ' cursor not loaded before the error stays Nothing.
-            MessageBox.Show("Preview Initialize Error: " & error_Renamed.ToString)
+            MessageBox.Show("Preview Initialize Error: " & ex.ToString)
         End Try
     End Sub
 
@@ -397,7 +397,7 @@ Partial Public Class clsPreview
                 End If
             End If
             ShowPreview = True
-        Catch error_Renamed As System.Exception
+        Catch ex As System.Exception
             ' Any failure while zooming or drawing is swallowed here and only shows up as a False
             ' result.
             ShowPreview = False
@@ -416,20 +416,20 @@ Partial Public Class clsPreview
 
     Private Sub DrawSelected()
         GetSelectedGraphics(True)
-        Dim _cpt As cwUDTDEF.clsBaseComponent
+        Dim cpt As cwUDTDEF.clsBaseComponent
         For i As Integer = 0 To SelectedInstances.Count - 1
             ' Entries with no instance key are skipped rather than drawn.
             If SelectedInstances.Keys(i) IsNot Nothing Then
                 If SelectedInstances.Keys(i).parentComponent.Type = clsBaseComponent.ComponentType.Annotation Then
-                    _cpt = CType(SelectedInstances.Values(i), clsBaseComponent)
+                    cpt = CType(SelectedInstances.Values(i), clsBaseComponent)
                     ' Annotations take their extrude ID from objRevisions.selectedItems at the
                     ' same index i. That list must stay in step with the order of
                     ' SelectedInstances, or the wrong extrude is drawn.
-                    DrawBaseComponent2(_cpt, 0, objRevisions.selectedItems(i).extrudeID, True, False,
+                    DrawBaseComponent2(cpt, 0, objRevisions.selectedItems(i).extrudeID, True, False,
                                        SelectedGraphics, CType(SelectedInstances.Keys(i), clsInstance))
                 Else
-                    _cpt = CType(SelectedInstances.Values(i), clsBaseComponent)
-                    DrawBaseComponent2(_cpt, 0, 0, False, False,
+                    cpt = CType(SelectedInstances.Values(i), clsBaseComponent)
+                    DrawBaseComponent2(cpt, 0, 0, False, False,
                                        SelectedGraphics, CType(SelectedInstances.Keys(i), clsInstance))
                 End If
             End If
