@@ -58,18 +58,18 @@ Partial Public Class clsPreview
             For j As Integer = 0 To lRevNo - 2
                 Dim objRev As clsRevision = objRevisions.Revisions(j)
                 For i = 0 To objRev.objECAD.Boards(0).nPads - 1
-                    Dim lAnimatedClassic As Boolean
-                    Dim bNotFound As Boolean = objRevisions.InstanceInRevisions(j, i, 0, clsBaseComponent.ComponentType.Pad, j + 1, lRevNo - 2)
-                    If bNotFound = False Then
+                    Dim animatePads As Boolean
+                    Dim inLaterRevision As Boolean = objRevisions.InstanceInRevisions(j, i, 0, clsBaseComponent.ComponentType.Pad, j + 1, lRevNo - 2)
+                    If inLaterRevision = False Then
 
                         ' Only the last drawn revision may animate. For example, with lRevNo = 3
                         ' revisions 0 and 1 are drawn and only revision 1 animates.
                         If j = lRevNo - 2 Then
-                            lAnimatedClassic = clsOptions.Instance.EDMDAnimate
+                            animatePads = clsOptions.Instance.EDMDAnimate
                         Else
-                            lAnimatedClassic = False
+                            animatePads = False
                         End If
-                        DrawBaseComponent(objRev.objECAD.Boards(0).Pads(i), 0, 0, False, lAnimatedClassic, PadsGraphics)
+                        DrawBaseComponent(objRev.objECAD.Boards(0).Pads(i), 0, 0, False, animatePads, PadsGraphics)
                     End If
 
                 Next
@@ -122,16 +122,16 @@ Partial Public Class clsPreview
             For j As Integer = 0 To lRevNo - 2
                 Dim objRev As clsRevision = objRevisions.Revisions(j)
                 For i = 0 To objRev.objECAD.Boards(0).nFilledAreas - 1
-                    Dim lAnimatedClassic As Boolean
-                    Dim bNotFound As Boolean = objRevisions.InstanceInRevisions(j, i, 0, clsBaseComponent.ComponentType.FilledArea, j + 1, lRevNo - 2)
-                    If bNotFound = False Then
+                    Dim animateFilledAreas As Boolean
+                    Dim inLaterRevision As Boolean = objRevisions.InstanceInRevisions(j, i, 0, clsBaseComponent.ComponentType.FilledArea, j + 1, lRevNo - 2)
+                    If inLaterRevision = False Then
 
                         If j = lRevNo - 2 Then
-                            lAnimatedClassic = clsOptions.Instance.EDMDAnimate
+                            animateFilledAreas = clsOptions.Instance.EDMDAnimate
                         Else
-                            lAnimatedClassic = False
+                            animateFilledAreas = False
                         End If
-                        DrawBaseComponent(objRev.objECAD.Boards(0).FilledAreas(i), 0, 0, False, lAnimatedClassic, FilledAreasGraphics)
+                        DrawBaseComponent(objRev.objECAD.Boards(0).FilledAreas(i), 0, 0, False, animateFilledAreas, FilledAreasGraphics)
                     End If
 
                 Next
@@ -174,15 +174,8 @@ Partial Public Class clsPreview
             For j As Integer = 0 To lRevNo - 2
                 Dim objRev As clsRevision = objRevisions.Revisions(j)
                 For i = 0 To objRev.objECAD.Boards(0).nNotes - 1
-                    Dim lAnimatedClassic As Boolean
-                    Dim bNotFound As Boolean = objRevisions.InstanceInRevisions(j, i, 0, clsBaseComponent.ComponentType.Note, j + 1, lRevNo - 2)
-                    If bNotFound = False Then
-
-                        If j = lRevNo - 2 Then
-                            lAnimatedClassic = clsOptions.Instance.EDMDAnimate
-                        Else
-                            lAnimatedClassic = False
-                        End If
+                    Dim inLaterRevision As Boolean = objRevisions.InstanceInRevisions(j, i, 0, clsBaseComponent.ComponentType.Note, j + 1, lRevNo - 2)
+                    If inLaterRevision = False Then
                         DrawNote(objRev.objECAD.Boards(0).Notes(i), False, False, AnnotationsGraphics, 100)
                     End If
 

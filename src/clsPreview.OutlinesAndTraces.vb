@@ -64,7 +64,7 @@ Partial Public Class clsPreview
                 Dim ln As Integer
                 For ln = 0 To lRevNo - 2
                     With objRevisions.Revisions(ln)
-                        Dim share As Boolean
+                        Dim animateNonPlatedHoles As Boolean
                         For i = 0 To (.objECAD.Boards(0).nNonPlatedHoles - 1)
                             ' An instance of revision ln is drawn only when InstanceInRevisions
                             ' reports false for the later visited revisions ln + 1 through lRevNo
@@ -75,11 +75,11 @@ Partial Public Class clsPreview
                                 ' can take the animate option. Items from older revisions always
                                 ' pass False.
                                 If ln = (lRevNo - 2) Then
-                                    share = clsOptions.Instance.EDMDAnimate
+                                    animateNonPlatedHoles = clsOptions.Instance.EDMDAnimate
                                 Else
-                                    share = False
+                                    animateNonPlatedHoles = False
                                 End If
-                                DrawBaseComponent(.objECAD.Boards(0).NonPlatedHoles(i), 0, 0, False, share, NonPlatedHoleGraphics)
+                                DrawBaseComponent(.objECAD.Boards(0).NonPlatedHoles(i), 0, 0, False, animateNonPlatedHoles, NonPlatedHoleGraphics)
                             End If
                         Next
                     End With
@@ -103,7 +103,7 @@ Partial Public Class clsPreview
 
         ' Reused by every category below. It is set again before each DrawBaseComponent call, so
         ' no value carries over between categories.
-        Dim true1 As Boolean
+        Dim animateOutlines As Boolean
 
         If lShowOutlines Then
             'free old bitmap and graphics (if they exist)
@@ -135,11 +135,11 @@ Partial Public Class clsPreview
                         For i = 0 To (.objECAD.Boards(0).nCompKeepOuts - 1)
                             If Not objRevisions.InstanceInRevisions(ln, i, 0, clsBaseComponent.ComponentType.compkeepout, ln + 1, lRevNo - 2) Then
                                 If ln = (lRevNo - 2) Then
-                                    true1 = clsOptions.Instance.EDMDAnimate
+                                    animateOutlines = clsOptions.Instance.EDMDAnimate
                                 Else
-                                    true1 = False
+                                    animateOutlines = False
                                 End If
-                                DrawBaseComponent(.objECAD.Boards(0).CompKeepOuts(i), 0, 0, False, true1, OutlinesGraphics)
+                                DrawBaseComponent(.objECAD.Boards(0).CompKeepOuts(i), 0, 0, False, animateOutlines, OutlinesGraphics)
                             End If
                         Next
                     End With
@@ -155,11 +155,11 @@ Partial Public Class clsPreview
                         For i = 0 To (.objECAD.Boards(0).nRouteKeepOuts - 1)
                             If Not objRevisions.InstanceInRevisions(ln, i, 0, clsBaseComponent.ComponentType.routekeepout, ln + 1, lRevNo - 2) Then
                                 If ln = (lRevNo - 2) Then
-                                    true1 = clsOptions.Instance.EDMDAnimate
+                                    animateOutlines = clsOptions.Instance.EDMDAnimate
                                 Else
-                                    true1 = False
+                                    animateOutlines = False
                                 End If
-                                DrawBaseComponent(.objECAD.Boards(0).RouteKeepOuts(i), 0, 0, False, true1, OutlinesGraphics)
+                                DrawBaseComponent(.objECAD.Boards(0).RouteKeepOuts(i), 0, 0, False, animateOutlines, OutlinesGraphics)
                             End If
                         Next
                     End With
@@ -175,11 +175,11 @@ Partial Public Class clsPreview
                         For i = 0 To (.objECAD.Boards(0).nViaKeepOuts - 1)
                             If Not objRevisions.InstanceInRevisions(ln, i, 0, clsBaseComponent.ComponentType.viakeepout, ln + 1, lRevNo - 2) Then
                                 If ln = (lRevNo - 2) Then
-                                    true1 = clsOptions.Instance.EDMDAnimate
+                                    animateOutlines = clsOptions.Instance.EDMDAnimate
                                 Else
-                                    true1 = False
+                                    animateOutlines = False
                                 End If
-                                DrawBaseComponent(.objECAD.Boards(0).ViaKeepOuts(i), 0, 0, False, true1, OutlinesGraphics)
+                                DrawBaseComponent(.objECAD.Boards(0).ViaKeepOuts(i), 0, 0, False, animateOutlines, OutlinesGraphics)
                             End If
                         Next
                     End With
@@ -195,11 +195,11 @@ Partial Public Class clsPreview
                         For i = 0 To (.objECAD.Boards(0).nTraceKeepOuts - 1)
                             If Not objRevisions.InstanceInRevisions(ln, i, 0, clsBaseComponent.ComponentType.tracekeepout, ln + 1, lRevNo - 2) Then
                                 If ln = (lRevNo - 2) Then
-                                    true1 = clsOptions.Instance.EDMDAnimate
+                                    animateOutlines = clsOptions.Instance.EDMDAnimate
                                 Else
-                                    true1 = False
+                                    animateOutlines = False
                                 End If
-                                DrawBaseComponent(.objECAD.Boards(0).TraceKeepOuts(i), 0, 0, False, true1, OutlinesGraphics)
+                                DrawBaseComponent(.objECAD.Boards(0).TraceKeepOuts(i), 0, 0, False, animateOutlines, OutlinesGraphics)
                             End If
                         Next
                     End With
@@ -215,11 +215,11 @@ Partial Public Class clsPreview
                         For i = 0 To (.objECAD.Boards(0).nTestPKeepOuts - 1)
                             If Not objRevisions.InstanceInRevisions(ln, i, 0, clsBaseComponent.ComponentType.testpointkeepout, ln + 1, lRevNo - 2) Then
                                 If ln = (lRevNo - 2) Then
-                                    true1 = clsOptions.Instance.EDMDAnimate
+                                    animateOutlines = clsOptions.Instance.EDMDAnimate
                                 Else
-                                    true1 = False
+                                    animateOutlines = False
                                 End If
-                                DrawBaseComponent(.objECAD.Boards(0).TestPKeepOuts(i), 0, 0, False, true1, OutlinesGraphics)
+                                DrawBaseComponent(.objECAD.Boards(0).TestPKeepOuts(i), 0, 0, False, animateOutlines, OutlinesGraphics)
                             End If
                         Next
                     End With
@@ -235,11 +235,11 @@ Partial Public Class clsPreview
                         For i = 0 To (.objECAD.Boards(0).nSilkKeepOuts - 1)
                             If Not objRevisions.InstanceInRevisions(ln, i, 0, clsBaseComponent.ComponentType.silkscreenkeepout, ln + 1, lRevNo - 2) Then
                                 If ln = (lRevNo - 2) Then
-                                    true1 = clsOptions.Instance.EDMDAnimate
+                                    animateOutlines = clsOptions.Instance.EDMDAnimate
                                 Else
-                                    true1 = False
+                                    animateOutlines = False
                                 End If
-                                DrawBaseComponent(.objECAD.Boards(0).SilkKeepOuts(i), 0, 0, False, true1, OutlinesGraphics)
+                                DrawBaseComponent(.objECAD.Boards(0).SilkKeepOuts(i), 0, 0, False, animateOutlines, OutlinesGraphics)
                             End If
                         Next
                     End With
@@ -255,11 +255,11 @@ Partial Public Class clsPreview
                         For i = 0 To (.objECAD.Boards(0).nHoleKeepOuts - 1)
                             If Not objRevisions.InstanceInRevisions(ln, i, 0, clsBaseComponent.ComponentType.holekeepout, ln + 1, lRevNo - 2) Then
                                 If ln = (lRevNo - 2) Then
-                                    true1 = clsOptions.Instance.EDMDAnimate
+                                    animateOutlines = clsOptions.Instance.EDMDAnimate
                                 Else
-                                    true1 = False
+                                    animateOutlines = False
                                 End If
-                                DrawBaseComponent(.objECAD.Boards(0).HoleKeepOuts(i), 0, 0, False, true1, OutlinesGraphics)
+                                DrawBaseComponent(.objECAD.Boards(0).HoleKeepOuts(i), 0, 0, False, animateOutlines, OutlinesGraphics)
                             End If
                         Next
                     End With
@@ -275,11 +275,11 @@ Partial Public Class clsPreview
                         For i = 0 To (.objECAD.Boards(0).nSoldermaskKeepOuts - 1)
                             If Not objRevisions.InstanceInRevisions(ln, i, 0, clsBaseComponent.ComponentType.soldermaskkeepout, ln + 1, lRevNo - 2) Then
                                 If ln = (lRevNo - 2) Then
-                                    true1 = clsOptions.Instance.EDMDAnimate
+                                    animateOutlines = clsOptions.Instance.EDMDAnimate
                                 Else
-                                    true1 = False
+                                    animateOutlines = False
                                 End If
-                                DrawBaseComponent(.objECAD.Boards(0).SoldermaskKeepOuts(i), 0, 0, False, true1, OutlinesGraphics)
+                                DrawBaseComponent(.objECAD.Boards(0).SoldermaskKeepOuts(i), 0, 0, False, animateOutlines, OutlinesGraphics)
                             End If
                         Next
                     End With
@@ -295,11 +295,11 @@ Partial Public Class clsPreview
                         For i = 0 To (.objECAD.Boards(0).nRouteKeepIns - 1)
                             If Not objRevisions.InstanceInRevisions(ln, i, 0, clsBaseComponent.ComponentType.routekeepin, ln + 1, lRevNo - 2) Then
                                 If ln = (lRevNo - 2) Then
-                                    true1 = clsOptions.Instance.EDMDAnimate
+                                    animateOutlines = clsOptions.Instance.EDMDAnimate
                                 Else
-                                    true1 = False
+                                    animateOutlines = False
                                 End If
-                                DrawBaseComponent(.objECAD.Boards(0).RouteKeepIns(i), 0, 0, False, true1, OutlinesGraphics)
+                                DrawBaseComponent(.objECAD.Boards(0).RouteKeepIns(i), 0, 0, False, animateOutlines, OutlinesGraphics)
                             End If
                         Next
                     End With
@@ -315,11 +315,11 @@ Partial Public Class clsPreview
                         For i = 0 To (.objECAD.Boards(0).nCompKeepIns - 1)
                             If Not objRevisions.InstanceInRevisions(ln, i, 0, clsBaseComponent.ComponentType.compkeepin, ln + 1, lRevNo - 2) Then
                                 If ln = (lRevNo - 2) Then
-                                    true1 = clsOptions.Instance.EDMDAnimate
+                                    animateOutlines = clsOptions.Instance.EDMDAnimate
                                 Else
-                                    true1 = False
+                                    animateOutlines = False
                                 End If
-                                DrawBaseComponent(.objECAD.Boards(0).CompKeepIns(i), 0, 0, False, true1, OutlinesGraphics)
+                                DrawBaseComponent(.objECAD.Boards(0).CompKeepIns(i), 0, 0, False, animateOutlines, OutlinesGraphics)
                             End If
                         Next
                     End With
@@ -335,11 +335,11 @@ Partial Public Class clsPreview
                         For i = 0 To (.objECAD.Boards(0).nCompGroups - 1)
                             If Not objRevisions.InstanceInRevisions(ln, i, 0, clsBaseComponent.ComponentType.compgroup, ln + 1, lRevNo - 2) Then
                                 If ln = (lRevNo - 2) Then
-                                    true1 = clsOptions.Instance.EDMDAnimate
+                                    animateOutlines = clsOptions.Instance.EDMDAnimate
                                 Else
-                                    true1 = False
+                                    animateOutlines = False
                                 End If
-                                DrawBaseComponent(.objECAD.Boards(0).CompGroups(i), 0, 0, False, true1, OutlinesGraphics)
+                                DrawBaseComponent(.objECAD.Boards(0).CompGroups(i), 0, 0, False, animateOutlines, OutlinesGraphics)
                             End If
                         Next
                     End With
@@ -355,11 +355,11 @@ Partial Public Class clsPreview
                         For i = 0 To (.objECAD.Boards(0).nOtherOutlines - 1)
                             If Not objRevisions.InstanceInRevisions(ln, i, 0, clsBaseComponent.ComponentType.otheroutline, ln + 1, lRevNo - 2) Then
                                 If ln = (lRevNo - 2) Then
-                                    true1 = clsOptions.Instance.EDMDAnimate
+                                    animateOutlines = clsOptions.Instance.EDMDAnimate
                                 Else
-                                    true1 = False
+                                    animateOutlines = False
                                 End If
-                                DrawBaseComponent(.objECAD.Boards(0).OtherOutlines(i), 0, 0, False, true1, OutlinesGraphics)
+                                DrawBaseComponent(.objECAD.Boards(0).OtherOutlines(i), 0, 0, False, animateOutlines, OutlinesGraphics)
                             End If
                         Next
                     End With
@@ -404,15 +404,15 @@ Partial Public Class clsPreview
 				Dim ln As Integer
 				For ln = 0 To lRevNo - 2
 					With objRevisions.Revisions(ln)
-						Dim share As Boolean
+						Dim animateVias As Boolean
 						For i = 0 To (.objECAD.Boards(0).nVias - 1)
 							If Not objRevisions.InstanceInRevisions(ln, i, 0, clsBaseComponent.ComponentType.via, ln + 1, lRevNo - 2) Then
 								If ln = (lRevNo - 2) Then
-									share = clsOptions.Instance.EDMDAnimate
+									animateVias = clsOptions.Instance.EDMDAnimate
 								Else
-									share = False
+									animateVias = False
 								End If
-								DrawBaseComponent(.objECAD.Boards(0).Vias(i), 0, 0, False, share, ViasGraphics)
+								DrawBaseComponent(.objECAD.Boards(0).Vias(i), 0, 0, False, animateVias, ViasGraphics)
 							End If
 						Next
 					End With
@@ -541,15 +541,15 @@ Partial Public Class clsPreview
 				' traces of revision lRevNo - 2.
 				For ln = 0 To lRevNo - 2
 					With objRevisions.Revisions(ln)
-						Dim share As Boolean
+						Dim animateTraces As Boolean
 						For i = 0 To (.objECAD.Boards(0).nTraces - 1)
 							If Not objRevisions.InstanceInRevisions(ln, i, 0, clsBaseComponent.ComponentType.trace, ln + 1, lRevNo - 2) Then
 								If ln = (lRevNo - 2) Then
-									share = clsOptions.Instance.EDMDAnimate
+									animateTraces = clsOptions.Instance.EDMDAnimate
 								Else
-									share = False
+									animateTraces = False
 								End If
-								DrawBaseComponent(.objECAD.Boards(0).Traces(i), 0, 0, False, share, TracesGraphics)
+								DrawBaseComponent(.objECAD.Boards(0).Traces(i), 0, 0, False, animateTraces, TracesGraphics)
 							End If
 						Next
 					End With
