@@ -467,16 +467,13 @@ Partial Public Class clsPreview
                             ' the board colour change.
                             If Not FileIO.FileSystem.FileExists(topTracesBMP) Then
                                 'ONLY DRAW IMAGE IF FILE IS NOT AVAILABLE
-                                Dim c1 As Byte
-                                Dim c2 As Byte
-                                Dim c3 As Byte
-                                Dim c4 As Byte
-                                ' The out-arguments are read back in a different order. The last
-                                ' one becomes the alpha, and the first three become red, green and
-                                ' blue. Reordering either call changes the saved colour.
-                                clsOptions.Instance.BoardColour(c4, c3, c2, c1)
+                                Dim Red As Byte
+                                Dim Green As Byte
+                                Dim Blue As Byte
+                                Dim Alpha As Byte
+                                clsOptions.Instance.BoardColour(Red, Green, Blue, Alpha)
                                 Dim BrdColor As System.Drawing.Color
-                                BrdColor = System.Drawing.Color.FromArgb(c1, c4, c3, c2)
+                                BrdColor = System.Drawing.Color.FromArgb(Alpha, Red, Green, Blue)
 
                                 ' Works on a copy so that TracesBitmap, the on-screen layer, keeps
                                 ' its transparent background.
@@ -509,15 +506,15 @@ Partial Public Class clsPreview
                         If TopView = False Then
                             If Not FileIO.FileSystem.FileExists(bottomTracesBMP) Then
                                 'ONLY DRAW IMAGE IF FILE IS NOT AVAILABLE
-                                Dim c1 As Byte
-                                Dim c2 As Byte
-                                Dim c3 As Byte
-                                Dim c4 As Byte
-                                ' Same colour mapping and flattening as the top image, applied
-                                ' only while the bottom view is shown.
-                                clsOptions.Instance.BoardColour(c4, c3, c2, c1)
+                                Dim Red As Byte
+                                Dim Green As Byte
+                                Dim Blue As Byte
+                                Dim Alpha As Byte
+                                ' Same colour and flattening as the top image, applied only while
+                                ' the bottom view is shown.
+                                clsOptions.Instance.BoardColour(Red, Green, Blue, Alpha)
                                 Dim BrdColor As System.Drawing.Color
-                                BrdColor = System.Drawing.Color.FromArgb(c1, c4, c3, c2)
+                                BrdColor = System.Drawing.Color.FromArgb(Alpha, Red, Green, Blue)
 
                                 Using flattenedImage As New Bitmap(TracesBitmap)
                                     For x As Integer = 0 To flattenedImage.Width - 1
