@@ -363,20 +363,20 @@ Partial Public Class clsPreview
             '------------------------------------------------------------------------------------------------------------------------------
 
             HighlightPen.Width = scFnThick
-            Dim segments() As clsExtrusion
-            Dim nsegments As Integer
+            Dim extrusions() As clsExtrusion
+            Dim nExtrusions As Integer
             ' ExtrudeNo 0 means all extrusions. Otherwise it is 1-based, so 3 selects
             ' Extrusions(2).
             If ExtrudeNo = 0 Then
-                segments = objBaseComponentIn.Shape.Extrusions
-                nsegments = objBaseComponentIn.Shape.nExtrusions
+                extrusions = objBaseComponentIn.Shape.Extrusions
+                nExtrusions = objBaseComponentIn.Shape.nExtrusions
             Else
-                ReDim segments(0)
-                segments(0) = objBaseComponentIn.Shape.Extrusions(ExtrudeNo - 1)
-                nsegments = 1
+                ReDim extrusions(0)
+                extrusions(0) = objBaseComponentIn.Shape.Extrusions(ExtrudeNo - 1)
+                nExtrusions = 1
             End If
 
-            For ctr = 0 To nsegments - 1
+            For ctr = 0 To nExtrusions - 1
                 Layervisible = False
                 ' When every layer is visible, the per-layer test is skipped.
                 If objRevisions.objECAD.nVisibleLayers = objRevisions.objECAD.nLayers Then
@@ -392,9 +392,9 @@ Partial Public Class clsPreview
 
                             'If extrusion defined in layers, only check if the layer lies in its layer range, otherwise check extent.
 
-                            If segments(ctr).zMinDef And segments(ctr).zMaxDef Then
-                                If segments(ctr).zMinLayer <= layer Then
-                                    If segments(ctr).zMaxLayer >= layer Then
+                            If extrusions(ctr).zMinDef And extrusions(ctr).zMaxDef Then
+                                If extrusions(ctr).zMinLayer <= layer Then
+                                    If extrusions(ctr).zMaxLayer >= layer Then
                                         Layervisible = True
                                         Exit For
                                     End If
@@ -411,8 +411,8 @@ Partial Public Class clsPreview
                                 ExtrudeZmin = objBaseComponentIn.Instances(InstanceNo).ZAbs 'only for transformed assemblies but not the actual component at present.
                                 ExtrudeZmax = ExtrudeZmin + objBaseComponentIn.Height
                             Else 'for asms 
-                                ExtrudeZmin = segments(ctr).zMin 'these need to be the transforms within the assembly!?
-                                ExtrudeZmax = segments(ctr).zMax
+                                ExtrudeZmin = extrusions(ctr).zMin 'these need to be the transforms within the assembly!?
+                                ExtrudeZmax = extrusions(ctr).zMax
                             End If
                             ' An extrusion is visible when its bottom or its top lies inside a
                             ' visible layer's range, bounds included. Only these two end points
@@ -430,19 +430,19 @@ nextlayer:
                     Next layer
                 End If
                 ' A filtered-out extrusion is hidden whatever its layers.
-                If segments(ctr).IsFilteredOut Then : Layervisible = False
+                If extrusions(ctr).IsFilteredOut Then : Layervisible = False
                 End If
 
                 If Layervisible Then
                     ' The path is rebuilt for each extrusion, so each one is filled on its own.
                     PathB.Reset()
-                    Dim lineSegment As Integer
-                    For lineSegment = 0 To (segments(ctr).nLineSegments - 1)
-                        startPointX = segments(ctr).LineSegments(lineSegment).x1
-                        startPointY = segments(ctr).LineSegments(lineSegment).y1
-                        endPointX = segments(ctr).LineSegments(lineSegment).x2
-                        endPointY = segments(ctr).LineSegments(lineSegment).y2
-                        angle = segments(ctr).LineSegments(lineSegment).IncludeAngle
+                    Dim segmentNo As Integer
+                    For segmentNo = 0 To (extrusions(ctr).nLineSegments - 1)
+                        startPointX = extrusions(ctr).LineSegments(segmentNo).x1
+                        startPointY = extrusions(ctr).LineSegments(segmentNo).y1
+                        endPointX = extrusions(ctr).LineSegments(segmentNo).x2
+                        endPointY = extrusions(ctr).LineSegments(segmentNo).y2
+                        angle = extrusions(ctr).LineSegments(segmentNo).IncludeAngle
                         'For instances, rotate the extrusions local to the component origin
                         If objBaseComponentIn.Type = clsBaseComponent.ComponentType.typRotRefPointA Or objBaseComponentIn.Type = clsBaseComponent.ComponentType.typRotRefPointB Then
                             ' Reference points are rotated about the component origin before the
@@ -464,7 +464,7 @@ nextlayer:
                             endPointY = endPointY - (objBaseComponentIn.Instances(InstanceNo).dLocation.Ypos * (-Math.Cos((FadePercent / 100) * Math.PI / 2)))
                         End If
 
-                        Select Case segments(ctr).LineSegments(lineSegment).segType
+                        Select Case extrusions(ctr).LineSegments(segmentNo).segType
                             Case clsLineSegment.enumsegType.segLINE
                                 PathB.AddLine(startPointX, startPointY, endPointX, endPointY)
                             Case clsLineSegment.enumsegType.segARC
@@ -474,7 +474,7 @@ nextlayer:
                                 ' radius is doubled.
                                 PathB.AddArc(X, Y, Radius * 2, Radius * 2, startAngle, SweepAngle)
                             Case Else 'circle
-                                Radius = segments(ctr).LineSegments(lineSegment).Diameter / 2
+                                Radius = extrusions(ctr).LineSegments(segmentNo).Diameter / 2
                                 ' For circles, x1,y1 is the centre, so the bounding square starts
                                 ' one radius up and left.
                                 PathB.AddEllipse(startPointX - Radius, startPointY - Radius, Radius * 2, Radius * 2)
@@ -491,7 +491,7 @@ nextlayer:
                             End If
 
                         Else 'draw it properly
-                            If segments(ctr).ExtrudeType = clsExtrusion.enmExtrudeType.extBOSS Then
+                            If extrusions(ctr).ExtrudeType = clsExtrusion.enmExtrudeType.extBOSS Then
                                 If DrawSolid Then
                                     tempObj.DrawPath(ComponentPen, PathB)
                                 Else
@@ -622,7 +622,7 @@ nextlayer:
             Dim notetext As String
             Dim fontsize As SizeF
             Dim noteFont As Font
-            Dim segments() As clsExtrusion
+            Dim extrusions() As clsExtrusion
             Dim Layervisible As Boolean
             Dim ctr As Integer
             Dim layer As Integer
@@ -713,7 +713,7 @@ nextlayer:
                     objNote.FilterIn()
                 End If
 
-                segments = objComponent.Shape.Extrusions
+                extrusions = objComponent.Shape.Extrusions
                 ' The refdes shows when any extrusion is on a visible layer.
                 Layervisible = False
                 For ctr = 0 To objComponent.Shape.nExtrusions - 1
@@ -731,9 +731,9 @@ nextlayer:
 
                                 'If extrusion defined in layers, only check if the layer lies in its layer range, otherwise check extent.
 
-                                If segments(ctr).zMinDef And segments(ctr).zMaxDef Then
-                                    If segments(ctr).zMinLayer <= layer Then
-                                        If segments(ctr).zMaxLayer >= layer Then
+                                If extrusions(ctr).zMinDef And extrusions(ctr).zMaxDef Then
+                                    If extrusions(ctr).zMinLayer <= layer Then
+                                        If extrusions(ctr).zMaxLayer >= layer Then
                                             Layervisible = True
                                             Exit For
                                         End If
