@@ -91,8 +91,6 @@ Partial Public Class clsPreview
     End Function
 
     Private Function ZoomCentre(ByVal CentreOnly As Boolean) As Boolean
-        Dim boardGraphic As Graphics
-
         If Not objRevisions Is Nothing Then
 
             If (objRevisions.objECAD.nBoards > 0) Then
@@ -203,8 +201,6 @@ Partial Public Class clsPreview
     End Sub
 
     Public Sub DrawBoard(ByVal BitmapWidth As Integer, ByVal BitmapHeight As Integer)
-        Dim boardEDMData As Boolean = False
-
         ' The previous bitmap and its Graphics are disposed before replacement, because each
         ' draw allocates new GDI+ objects.
         If (Not BoardBitmap Is Nothing) Then
@@ -308,7 +304,7 @@ Partial Public Class clsPreview
         Dim faIcon = SelFAIcon
 
         width = compIcon.Width
-        Dim incWidth As Object = width + offset
+        Dim incWidth As Integer = width + offset
         ' Every icon is assumed to be as wide as the components icon.
         xPos = Me.Width / 2 - ((width * 4) + (offset * 2))
 
@@ -528,8 +524,6 @@ Partial Public Class clsPreview
             ' When components are hidden, nothing is drawn and ComponentsChanged is left
             ' unchanged.
             If lShowComponents Then
-                Dim boardEDMData As Boolean = False
-
                 If (Not ComponentsBitmap Is Nothing) Then
                     ComponentsBitmap.Dispose()
                     ComponentsGraphics.Dispose()
@@ -539,8 +533,6 @@ Partial Public Class clsPreview
                         ComponentsGraphicsPaths.Clear()
                     End If
                 End If
-
-                ComponentsGraphicsPaths = ComponentsGraphicsPaths
 
                 ComponentsBitmap = New Bitmap(BitmapWidth, BitmapHeight)
                 ComponentsGraphics = Graphics.FromImage(ComponentsBitmap)
@@ -605,8 +597,6 @@ Partial Public Class clsPreview
     End Sub
 
     Public Sub DrawPlatedHoles(ByVal BitmapWidth As Integer, ByVal BitmapHeight As Integer)
-        Dim boardEDMData As Boolean = False
-
         If (lShowPlatedHoles = True) Then
             If (Not PlatedHoleBitmap Is Nothing) Then
                 PlatedHoleBitmap.Dispose()

@@ -598,8 +598,7 @@ Partial Public Class clsPreview
         If path IsNot Nothing Then
             Dim pIT As New GraphicsPathIterator(path)
             pIT.Rewind()
-            Dim i As Integer = index
-            For ii As Integer = 0 To i
+            For ii As Integer = 0 To index
                 pIT.NextSubpath(returnPath, startNewFigure)
             Next
         End If

@@ -262,10 +262,6 @@ Partial Public Class clsPreview
 
         Dim PathIn As GraphicsPath = New GraphicsPath()
         Dim PathOut As GraphicsPath = New GraphicsPath()
-        Dim x1 As Double
-        Dim y1 As Double
-        Dim x2 As Double
-        Dim y2 As Double
         Dim lInBounds As Boolean
         Dim lWireFrameMode As Boolean
         Dim lDrawItem As Boolean
@@ -315,7 +311,6 @@ Partial Public Class clsPreview
             Dim objExtrusions() As clsExtrusion
 
 
-            Dim g As Graphics = GraphicsIn
 
             ' Modified (and any other state) keeps the AlphaPercent from GetGraphicsInfo. An added
             ' component that is not animated is flagged so that it is never filled, only outlined
@@ -391,14 +386,13 @@ Partial Public Class clsPreview
 
             ' Selection colours apply only when drawing into SelectedGraphics, compared by
             ' reference. The same instance drawn on any cached layer keeps its normal colours.
-            If g Is SelectedGraphics And objInstance.Selected = True Then
+            If GraphicsIn Is SelectedGraphics And objInstance.Selected = True Then
 
                 ComponentBrush = SelectedBrush
                 ComponentPen = SelectedPen
                 CutBackGroundBrush = SelectedBrush
             End If
 
-            Dim alphaBrush As New HatchBrush(HatchStyle.BackwardDiagonal, ComponentBrush.Color, Color.Green)
 
             ' HighlightPen is shared with SelectedPen, so this width change also affects selected
             ' items drawn later.
@@ -408,7 +402,6 @@ Partial Public Class clsPreview
             ' Extrusions(1).
             If ExtrudeNo = 0 Then
                 objExtrusions = objBaseComponentIn.Shape.Extrusions
-                Dim lnExtrusions As Integer = objBaseComponentIn.Shape.nExtrusions
 
             Else 'we only have one extrusion
 
@@ -471,11 +464,6 @@ Partial Public Class clsPreview
                 If lInBounds Then
                     PathIn.Reset()
 
-                    Dim lnLineSegments As Integer
-                    If (Not IsNothing(objExtrusions)) Then
-                        lnLineSegments = objExtrusions(i).nLineSegments
-                    End If
-
                     PathIn = GetGraphicsPath(objInstance, objBaseComponentIn, ExtrudeNo)
                     If Highlight = True And objBaseComponentIn.Type = clsBaseComponent.ComponentType.Terminal And ExtrudeNo > 0 Then
 
@@ -526,9 +514,9 @@ Partial Public Class clsPreview
                         If Highlight = True Then
                             If lWireFrameMode = True Then
 
-                                g.DrawPath(HighlightPen, PathIn)
+                                GraphicsIn.DrawPath(HighlightPen, PathIn)
                             Else
-                                g.FillPath(HighlightBrush, PathIn)
+                                GraphicsIn.FillPath(HighlightBrush, PathIn)
                             End If
 
                         Else
@@ -547,7 +535,7 @@ Partial Public Class clsPreview
                                                 Dim tmpPath As New Drawing2D.GraphicsPath
                                                 tmpPath.AddLine(PathIn.PathPoints(lPoints), PathIn.PathPoints(lPoints + 1))
                                                 lPoints = lPoints + 1
-                                                g.DrawPath(ComponentPen, tmpPath)
+                                                GraphicsIn.DrawPath(ComponentPen, tmpPath)
 
                                             Next
 
@@ -555,10 +543,10 @@ Partial Public Class clsPreview
                                         Else
 
 
-                                            g.DrawPath(ComponentPen, PathIn)
+                                            GraphicsIn.DrawPath(ComponentPen, PathIn)
                                         End If
                                     ElseIf lFilteredOut = False Then
-                                        g.FillPath(ComponentBrush, PathIn)
+                                        GraphicsIn.FillPath(ComponentBrush, PathIn)
                                     End If
                                 Else
                                     ' Non-boss extrusions are filled with the background brush, so
@@ -566,9 +554,9 @@ Partial Public Class clsPreview
                                     ' surface.
                                     If lWireFrameMode = True Then
 
-                                        g.DrawPath(ComponentPen, PathIn)
+                                        GraphicsIn.DrawPath(ComponentPen, PathIn)
                                     ElseIf lFilteredOut = False Then
-                                        g.FillPath(CutBackGroundBrush, PathIn)
+                                        GraphicsIn.FillPath(CutBackGroundBrush, PathIn)
                                     End If
                                 End If
 
@@ -600,7 +588,7 @@ Partial Public Class clsPreview
 
                                 PathOut.Reset()
                                 PathOut.AddLine(CSng(x), CSng(y), CSng(ex), CSng(ey))
-                                g.DrawPath(rOriginPen, PathOut)
+                                GraphicsIn.DrawPath(rOriginPen, PathOut)
 
                                 x = 0
                                 y = 0
@@ -615,29 +603,29 @@ Partial Public Class clsPreview
 
                                 PathOut.Reset()
                                 PathOut.AddLine(CSng(x), CSng(y), CSng(ex), CSng(ey))
-                                g.DrawPath(bOriginPen, PathOut)
+                                GraphicsIn.DrawPath(bOriginPen, PathOut)
                             Case clsBaseComponent.ComponentType.MSSTrace
                                 If objInstance.IsFilteredOut = True Then
 
                                     ' Filtered traces are drawn as a thin grey line at alpha 100
                                     ' of 255.
                                     Using filteredPen As New Pen(Color.FromArgb(100, 192, 192, 192), 0.2)
-                                        g.DrawPath(filteredPen, PathIn)
+                                        GraphicsIn.DrawPath(filteredPen, PathIn)
                                     End Using
                                 Else
                                     ' A black underlay is drawn first, then the plating pen on
                                     ' top.
                                     Using underlayPen As New Pen(Color.Black, 0.3)
-                                        g.DrawPath(underlayPen, PathIn)
+                                        GraphicsIn.DrawPath(underlayPen, PathIn)
                                     End Using
-                                    g.DrawPath(CGI.PlatingPen, PathIn)
+                                    GraphicsIn.DrawPath(CGI.PlatingPen, PathIn)
                                 End If
                             Case clsBaseComponent.ComponentType.MSSTraceL, clsBaseComponent.ComponentType.StripLine
 
 
                                 If objInstance.IsFilteredOut = False And Highlight = False Then
                                     Using edgePen As New Pen(Color.Black, 0.05)
-                                        g.DrawPath(edgePen, PathIn)
+                                        GraphicsIn.DrawPath(edgePen, PathIn)
                                     End Using
 
                                 End If
@@ -649,7 +637,6 @@ Partial Public Class clsPreview
                 End If    'lInBounds
 
             Next
-            alphaBrush.Dispose()
 
         Catch ex As Exception
 

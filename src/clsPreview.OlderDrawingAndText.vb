@@ -295,8 +295,6 @@ Partial Public Class clsPreview
             '****Done colour and transparend**************************************************************************************************************
             '*************************************************************************************************************************************************
 
-            Dim tempObj As Graphics
-            tempObj = GraphicsIn
             Select Case objBaseComponentIn.Changed
                 ' Only Remove, NewInstance and None set the fade. Other change states keep
                 ' FadeToWhite 0.
@@ -358,7 +356,6 @@ Partial Public Class clsPreview
             DisposeDrawTool(ComponentPen)
             ComponentPen = New Pen(Color.FromArgb(255 - ColourTrans, ColourRed, ColourGreen, ColourBlue), scFnThick)
 
-            Dim DriveItemBrush As New Drawing2D.HatchBrush(Drawing2D.HatchStyle.BackwardDiagonal, ComponentBrush.Color, Color.Green)
 
             '------------------------------------------------------------------------------------------------------------------------------
 
@@ -485,19 +482,19 @@ nextlayer:
                         If Highlight Then
                             ' DrawSolid means outline only, with no fill.
                             If DrawSolid Then
-                                tempObj.DrawPath(HighlightPen, PathB)
+                                GraphicsIn.DrawPath(HighlightPen, PathB)
                             Else
-                                tempObj.FillPath(HighlightBrush, PathB)
+                                GraphicsIn.FillPath(HighlightBrush, PathB)
                             End If
 
                         Else 'draw it properly
                             If extrusions(ctr).ExtrudeType = clsExtrusion.enmExtrudeType.extBOSS Then
                                 If DrawSolid Then
-                                    tempObj.DrawPath(ComponentPen, PathB)
+                                    GraphicsIn.DrawPath(ComponentPen, PathB)
                                 Else
                                     If Not HideFill Then
 
-                                        tempObj.FillPath(ComponentBrush, PathB)
+                                        GraphicsIn.FillPath(ComponentBrush, PathB)
 
                                     End If
                                 End If
@@ -505,10 +502,10 @@ nextlayer:
                                 ' Cuts are filled with the background brush, covering whatever was
                                 ' drawn beneath.
                                 If DrawSolid Then
-                                    tempObj.DrawPath(ComponentPen, PathB)
+                                    GraphicsIn.DrawPath(ComponentPen, PathB)
                                 Else
                                     If Not HideFill Then
-                                        tempObj.FillPath(CutBackGroundBrush, PathB)
+                                        GraphicsIn.FillPath(CutBackGroundBrush, PathB)
                                     End If
                                 End If
                             End If
@@ -523,10 +520,10 @@ nextlayer:
                                     ' PathB is discarded.
                                     PathB.Reset()
                                     PathB.AddLine(0, 0, 0, 1)
-                                    tempObj.DrawPath(rOriginPen, PathB)
+                                    GraphicsIn.DrawPath(rOriginPen, PathB)
                                     PathB.Reset()
                                     PathB.AddLine(0, 0, 1, 0)
-                                    tempObj.DrawPath(bOriginPen, PathB)
+                                    GraphicsIn.DrawPath(bOriginPen, PathB)
                                 End If
                             Case clsBaseComponent.ComponentType.typRotRefPointA, clsBaseComponent.ComponentType.typRotRefPointB 'draw a cross at the reference point
                                 If lShowOrigins Then
@@ -544,7 +541,7 @@ nextlayer:
                                     endPointY = endPointY + objBaseComponentIn.Instances(InstanceNo).Ypos
                                     PathB.Reset()
                                     PathB.AddLine(startPointX, startPointY, endPointX, endPointY)
-                                    tempObj.DrawPath(rOriginPen, PathB)
+                                    GraphicsIn.DrawPath(rOriginPen, PathB)
 
                                     startPointX = 0
                                     startPointY = 0
@@ -557,7 +554,7 @@ nextlayer:
                                     endPointY = endPointY + objBaseComponentIn.Instances(InstanceNo).Ypos
                                     PathB.Reset()
                                     PathB.AddLine(startPointX, startPointY, endPointX, endPointY)
-                                    tempObj.DrawPath(bOriginPen, PathB)
+                                    GraphicsIn.DrawPath(bOriginPen, PathB)
                                 End If
                             Case clsBaseComponent.ComponentType.typShape  'draw with black to stand out better
                                 If objBaseComponentIn.Instances(InstanceNo).IsFilteredOut Then
@@ -565,20 +562,20 @@ nextlayer:
                                     ' 0.3 black outline, then the scan-function pen on top.
                                     ' scFnPen is always set for typShape.
                                     Using filteredPen As New Pen(Color.FromArgb(100, 192, 192, 192), 0.2)
-                                        tempObj.DrawPath(filteredPen, PathB)
+                                        GraphicsIn.DrawPath(filteredPen, PathB)
                                     End Using
                                 Else
                                     Using underlayPen As New Pen(Color.Black, 0.3)
-                                        tempObj.DrawPath(underlayPen, PathB)
+                                        GraphicsIn.DrawPath(underlayPen, PathB)
                                     End Using
-                                    tempObj.DrawPath(scFnPen, PathB)
+                                    GraphicsIn.DrawPath(scFnPen, PathB)
                                 End If
 
                             Case clsBaseComponent.ComponentType.typCutBoss, clsBaseComponent.ComponentType.typSiteRestriction
                                 If Not (objBaseComponentIn.Instances(InstanceNo).IsFilteredOut()) Then
                                     If Not Highlight Then
                                         Using edgePen As New Pen(Color.Black, 0.05)
-                                            tempObj.DrawPath(edgePen, PathB)
+                                            GraphicsIn.DrawPath(edgePen, PathB)
                                         End Using
                                     End If
                                 End If
@@ -586,7 +583,6 @@ nextlayer:
                     End If
                 End If
             Next
-            DriveItemBrush.Dispose()
 
         Catch ex As Exception
 
@@ -652,8 +648,6 @@ nextlayer:
                 Yorigin = (Height / 2) + Ymin
 
                 notetext = objComponent.Instances(InstanceNo).RefDes
-
-                fontsize = New SizeF()
 
                 noteFont = New Font("Ariel", NoteHeight)
                 ' BoardGraphics must already exist to measure the text. After this, Width and

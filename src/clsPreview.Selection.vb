@@ -115,8 +115,7 @@ Partial Public Class clsPreview
         ' every hit in the rectangle.
         LastSelectionIndex = 0
         Dim pairs As System.Collections.DictionaryEntry() = FindDictionaryEntriesFromPaths(rect, graphicsPaths, checkBounds)
-        Dim selOK As Boolean = SelectInstances(pairs)
-        Return selOK
+        Return SelectInstances(pairs)
     End Function
 
     ''' <summary>
@@ -267,9 +266,6 @@ Partial Public Class clsPreview
         Dim ChosenColour As Color = Color.White
         Dim panY As Single = 0
         Dim panX As Single = 0
-        Dim g As Graphics = Me.CreateGraphics
-        Dim time1 As System.DateTime = Now
-        Dim time2 As System.DateTime = Now
         If UseNew AndAlso e.Button = Windows.Forms.MouseButtons.Left Then
             ' Bitmap.GetPixel throws when e.X or e.Y lies outside the bitmap, so each hit bitmap
             ' must cover the control's client area.
@@ -370,7 +366,6 @@ Partial Public Class clsPreview
                 End If
             End If
         End If
-        g.Dispose()
     End Sub
 
     Private Sub mouseUpTimer_Tick(ByVal sender As Object, ByVal e As System.EventArgs) Handles mouseUpTimer.Tick
