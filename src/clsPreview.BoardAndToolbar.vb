@@ -97,7 +97,7 @@ Partial Public Class clsPreview
                 Dim BoardWidth As Double
                 Dim BoardHeight As Double
 
-                Dim bounds As RectangleF = GetBoardBounds(CType(objRevisions.objECAD.Boards(0), clsBaseComponent).Shape)
+                Dim bounds As RectangleF = GetBoardBounds(objRevisions.objECAD.Boards(0).Shape)
 
                 MinX = bounds.Left
                 MinY = bounds.Top
@@ -216,7 +216,7 @@ Partial Public Class clsPreview
         ' With fewer than two revisions, only the latest board is drawn.
         If lRevNo < 2 Then
             ' A board shape without extrusions is not drawn.
-            If CType(objRevisions.latest.objECAD.Boards(0), clsBaseComponent).Shape.nExtrusions > 0 Then
+            If objRevisions.latest.objECAD.Boards(0).Shape.nExtrusions > 0 Then
                 DrawBaseComponent(objRevisions.latest.objECAD.Boards(0), 0, 0, False, False, BoardGraphics)
             End If
         Else
@@ -227,7 +227,7 @@ Partial Public Class clsPreview
             ' + 1 to lRevNo - 2.
             For r As Integer = 0 To (lRevNo - 2)
                 rev = objRevisions.Revisions(r)
-                If CType(rev.objECAD.Boards(0), clsBaseComponent).Shape.nExtrusions > 0 Then
+                If rev.objECAD.Boards(0).Shape.nExtrusions > 0 Then
                     If Not objRevisions.InstanceInRevisions(r, 0, 0, clsBaseComponent.ComponentType.BOARD, r + 1, lRevNo - 2) Then
                         Dim animateBoard As Boolean
                         ' Only the last drawn revision may animate, and only when the
@@ -550,7 +550,7 @@ Partial Public Class clsPreview
 
                 If lRevNo < 2 Then
                     For c As Integer = 0 To objRevisions.latest.objECAD.Boards(0).nComponents - 1
-                        For i As Integer = 0 To CType(objRevisions.latest.objECAD.Boards(0).Components(c), clsBaseComponent).nInstances - 1
+                        For i As Integer = 0 To objRevisions.latest.objECAD.Boards(0).Components(c).nInstances - 1
                             DrawBaseComponent(objRevisions.latest.objECAD.Boards(0).Components(c), i, 0, False, False, ComponentsGraphics)
                             DrawRefDes(objRevisions.latest.objECAD.Boards(0).Components(c), i, 0, True, False)
                         Next
@@ -565,7 +565,7 @@ Partial Public Class clsPreview
                         rev = objRevisions.Revisions(r)
 
                         For c As Integer = 0 To rev.objECAD.Boards(0).nComponents - 1
-                            For i As Integer = 0 To CType(rev.objECAD.Boards(0).Components(c), clsBaseComponent).nInstances - 1
+                            For i As Integer = 0 To rev.objECAD.Boards(0).Components(c).nInstances - 1
                                 If Not objRevisions.InstanceInRevisions(r, c, i, clsBaseComponent.ComponentType.COMPONENT, r + 1, lRevNo - 2) Then
                                     Dim animateComps As Boolean
                                     If r = lRevNo - 2 Then

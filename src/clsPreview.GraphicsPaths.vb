@@ -184,7 +184,7 @@ Partial Public Class clsPreview
                         ' In top view a via is shown only if its zMax reaches the height of
                         ' Boards(0) of the latest revision. In bottom view it is shown only if its
                         ' zMin is 0 or below.
-                        If Not (.Shape.Extrusions(0).zMax < CType(objRevisions.latest.objECAD.Boards(0), cwUDT.clsBaseComponent).Height) Then
+                        If Not (.Shape.Extrusions(0).zMax < objRevisions.latest.objECAD.Boards(0).Height) Then
                         Else
                             GraphicsInfo.DrawItem = False
                             Return GraphicsInfo
@@ -237,13 +237,13 @@ Partial Public Class clsPreview
                             End If
                         Else
                             If TopView Then
-                                If CType(objRevisions.latest.objECAD.Boards(0), cwUDT.clsBaseComponent).Height > 0 Then
+                                If objRevisions.latest.objECAD.Boards(0).Height > 0 Then
                                     ' Otherwise the ratio is the share of board height above the
                                     ' feature's zMax, clamped to 0..1. Example: height 1.6 and
                                     ' zMax 0.4 in top view give 0.75, and T 20 becomes 20 + 0.75 *
                                     ' 80 = 80. A board height of 0 falls back to whether zMax is
                                     ' above 0.
-                                    ZHeightratio = 1 - (.Shape.Extrusions(0).zMax / CType(objRevisions.latest.objECAD.Boards(0), cwUDT.clsBaseComponent).Height)                          '0 = on board level 1 = on board top level
+                                    ZHeightratio = 1 - (.Shape.Extrusions(0).zMax / objRevisions.latest.objECAD.Boards(0).Height)                          '0 = on board level 1 = on board top level
                                     If ZHeightratio > 1 Then ZHeightratio = 1
                                     If ZHeightratio < 0 Then ZHeightratio = 0
                                 Else
@@ -255,8 +255,8 @@ Partial Public Class clsPreview
 
                                 End If
                             Else
-                                If CType(objRevisions.latest.objECAD.Boards(0), cwUDT.clsBaseComponent).Height > 0 Then
-                                    ZHeightratio = (.Shape.Extrusions(0).zMax / CType(objRevisions.latest.objECAD.Boards(0), cwUDT.clsBaseComponent).Height)                             '1 = on board level 0 = on board top level
+                                If objRevisions.latest.objECAD.Boards(0).Height > 0 Then
+                                    ZHeightratio = (.Shape.Extrusions(0).zMax / objRevisions.latest.objECAD.Boards(0).Height)                             '1 = on board level 0 = on board top level
                                     If ZHeightratio > 1 Then ZHeightratio = 1
                                     If ZHeightratio < 0 Then ZHeightratio = 0
                                 Else
@@ -296,7 +296,7 @@ Partial Public Class clsPreview
                         ' 2.6, above a board midpoint of 0.8, so the feature shows only in top
                         ' view.
                         ComponentMidLayer = ((.Shape.Extrusions(0).zMax - .Shape.Extrusions(0).zMin) / 2) + .Shape.Extrusions(0).zMin
-                        boardMidLayer = CType(objRevisions.latest.objECAD.Boards(0), cwUDT.clsBaseComponent).Height / 2
+                        boardMidLayer = objRevisions.latest.objECAD.Boards(0).Height / 2
                         If (ComponentMidLayer >= boardMidLayer) And TopView Then                                        'Board is on top? layer 0 = board level 1 = board top level
                             If Not .Height = 0 Then
                                 GraphicsInfo.Wireframe = False
@@ -533,10 +533,10 @@ Partial Public Class clsPreview
                             ' board position here, one segment at a time, so their finished path
                             ' skips TransformGraphicsPath.
                             RotateSegment(X1, Y1, X2, Y2, arc, objInstance.Rotation)
-                            X1 = CSng(X1 + CType(bComp.Shape, cwUDT.clsLocation).Xpos) + objInstance.Xpos
-                            Y1 = CSng(Y1 + CType(bComp.Shape, cwUDT.clsLocation).Ypos) + objInstance.Ypos
-                            X2 = CSng(X2 + CType(bComp.Shape, cwUDT.clsLocation).Xpos) + objInstance.Xpos
-                            Y2 = CSng(Y2 + CType(bComp.Shape, cwUDT.clsLocation).Ypos) + objInstance.Ypos
+                            X1 = CSng(X1 + bComp.Shape.Xpos) + objInstance.Xpos
+                            Y1 = CSng(Y1 + bComp.Shape.Ypos) + objInstance.Ypos
+                            X2 = CSng(X2 + bComp.Shape.Xpos) + objInstance.Xpos
+                            Y2 = CSng(Y2 + bComp.Shape.Ypos) + objInstance.Ypos
                         End If
 
 
@@ -584,7 +584,7 @@ Partial Public Class clsPreview
         ' Other types, and package outlines or fiducials without segments, are rotated and offset
         ' as a whole. Mirroring is requested only for package outlines and fiducials placed on the
         ' bottom.
-        Return TransformGraphicsPath(gp, objInstance.Rotation, CType(bComp.Shape, cwUDT.clsLocation).Xpos + objInstance.Xpos, CType(bComp.Shape, cwUDT.clsLocation).Ypos + objInstance.Ypos,
+        Return TransformGraphicsPath(gp, objInstance.Rotation, bComp.Shape.Xpos + objInstance.Xpos, bComp.Shape.Ypos + objInstance.Ypos,
                                      (Not objInstance.OnTop) And ((bComp.Type = cwUDT.clsBaseComponent.ComponentType.ecadtPackageOutline) Or (bComp.Type = cwUDT.clsBaseComponent.ComponentType.ecadtFiducial)))
     End Function
 
