@@ -3,7 +3,7 @@ Option Explicit On
 Imports System.IO
 Imports cwPreviewCtl
 
-''' <summary>Jobs J12 to J14: the context menu's requests, highlight from the host and zoom to selection.</summary>
+''' <summary>The context menu's requests, highlight from the host and zoom to selection.</summary>
 <Collection("UI")>
 Public Class HostRequestTests
 

@@ -2,7 +2,7 @@ Option Explicit On
 
 Imports System.IO
 
-''' <summary>Jobs J16 and J17: printing through the CUPS-PDF stand-in, and the trace images.</summary>
+''' <summary>Printing through the CUPS-PDF stand-in, and the trace images.</summary>
 <Collection("UI")>
 Public Class PrintTests
 

@@ -3,7 +3,7 @@ Option Explicit On
 Imports BoardViewer
 Imports cwOPTDEF
 
-''' <summary>Job J15: older revisions laid over each other and faded to the newest.</summary>
+''' <summary>Older revisions laid over each other and faded to the newest.</summary>
 <Collection("UI")>
 Public Class RevisionTests
 

@@ -2,7 +2,7 @@ Option Explicit On
 
 Imports cwPreviewCtl
 
-''' <summary>Jobs J8 to J11: click and window selection, Select Other and the filter toolbar.</summary>
+''' <summary>Click and window selection, Select Other and the filter toolbar.</summary>
 <Collection("UI")>
 Public Class SelectionTests
 

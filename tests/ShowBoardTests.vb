@@ -2,7 +2,10 @@ Option Explicit On
 
 Imports cwOPTDEF
 
-''' <summary>Jobs J1 to J7, J18 and J19: showing the board and moving the view.</summary>
+''' <summary>
+''' Showing the board and moving the view, with the colours, the language table and the older
+''' drawing path.
+''' </summary>
 <Collection("UI")>
 Public Class ShowBoardTests
 
