@@ -46,11 +46,11 @@ Partial Public Class clsPreview
         Dim newDic As New DictionaryEntry
 
         Dim gfxPath As GraphicsPath
-        Dim bitMapGfx As Graphics
+        Dim controlGraphics As Graphics
 
-        bitMapGfx = Me.CreateGraphics
+        controlGraphics = Me.CreateGraphics
 
-        bitMapGfx.ScaleTransform(pScale, pScale)
+        controlGraphics.ScaleTransform(pScale, pScale)
 
         Dim inst As clsInstance
         Dim zHeight As Single
@@ -65,7 +65,7 @@ Partial Public Class clsPreview
             gfxPath = CType(newDic.Value, GraphicsPath)
             Dim theRegion As Region = ClipPathRegion(gfxPath, intersectRect)
 
-            If Not theRegion.IsEmpty(bitMapGfx) Then
+            If Not theRegion.IsEmpty(controlGraphics) Then
 
                 inst = CType(newDic.Key, clsInstance)
 
@@ -77,13 +77,13 @@ Partial Public Class clsPreview
                 ' either view.
                 If (((zHeight > 0) And (TopView = True)) Or ((zHeight <= 0) And (TopView = False)) Or (isHole = True)) Then
                     theRegion.Dispose()
-                    bitMapGfx.Dispose()
+                    controlGraphics.Dispose()
                     Return newDic
                 End If
             End If
             theRegion.Dispose()
         Next
-        bitMapGfx.Dispose()
+        controlGraphics.Dispose()
 
         ' DictionaryEntry is a structure, so Nothing returns an entry whose Key and Value are
         ' both Nothing.

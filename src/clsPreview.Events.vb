@@ -623,7 +623,7 @@ Partial Public Class clsPreview
     Private Sub setPreviewContextMenu()
         Dim inode As TreeNode
         Dim nRefDesSmallest As Integer = 0
-        Dim Enable As Boolean = False
+        Dim hideFilterAndBuild As Boolean = False
         Dim inst As clsInstance
         Dim FilteredOutCount As Integer = 0
 
@@ -670,12 +670,12 @@ Partial Public Class clsPreview
                             ' An item with no tree node counts as 1 or less.
                             If inode IsNot Nothing Then Integer.TryParse(inode.Tag.ToString.Split(",")(0), nRefDesSmallest)
                             If nRefDesSmallest > 1 Then
-                                Enable = True
+                                hideFilterAndBuild = True
                                 Exit For
                             End If
                         Next
 
-                        If Enable = True Then
+                        If hideFilterAndBuild = True Then
                             mnuFilterIn.Visible = False
                             mnuFilterOut.Visible = False
                             mnuSelectSeperator2.Visible = False
@@ -923,7 +923,7 @@ Partial Public Class clsPreview
     'AP #3781
     Private Function VectorAngle(ByVal Ax As Double, ByVal Ay As Double, ByVal Bx As Double, ByVal By As Double, ByVal Cx As Double, ByVal Cy As Double) As Double
         Dim ABx, ABy, CBx, CBy As Double
-        Dim ABCx, ABCy As Double
+        Dim DotProduct, ABLength, CBLength As Double
         Dim dTemp As Double
         ' This returns the angle at B between BA and BC in degrees, using acos of the dot product
         ' over the lengths. The result is in the range 0 to 180, and is negative when C lies below
@@ -932,10 +932,10 @@ Partial Public Class clsPreview
         ABy = Ay - By
         CBx = Cx - Bx
         CBy = Cy - By
-        ABCx = ABx * CBx + ABy * CBy
-        ABCy = Math.Sqrt(ABx * ABx + ABy * ABy)
-        ABx = Math.Sqrt(CBx * CBx + CBy * CBy)
-        dTemp = Acos(ABCx / (ABCy * ABx))
+        DotProduct = ABx * CBx + ABy * CBy
+        ABLength = Math.Sqrt(ABx * ABx + ABy * ABy)
+        CBLength = Math.Sqrt(CBx * CBx + CBy * CBy)
+        dTemp = Acos(DotProduct / (ABLength * CBLength))
         dTemp = (dTemp / PI) * 180
         If CBy < 0 Then
             VectorAngle = -dTemp

@@ -24,11 +24,11 @@ Partial Public Class clsPreview
         Dim DirVector As Vector = New Vector()
         Dim updir As Vector = New Vector()
         Dim perpup As Vector = New Vector()
-        Dim direction As Double
+        Dim centreDistance As Double
         Try
             ' The angle is rounded to Single before halving, so the centre carries Single
             ' precision error. At 180 degrees cos(Half) is near zero and the centre falls on the
-            ' chord midpoint. At 0 degrees sin(Half) is zero and direction becomes infinite.
+            ' chord midpoint. At 0 degrees sin(Half) is zero and centreDistance becomes infinite.
             Half = CSng(dAngle * Math.PI / 180) / 2
             chordvector.dx = x2 - x1
             chordvector.dy = y2 - y1
@@ -40,7 +40,7 @@ Partial Public Class clsPreview
             ' cot(Half). Example: chord (0,0)-(2,0) at 90 degrees gives Half = 45 degrees and
             ' half-chord 1, so the centre sits 1 unit off the chord. With dir = 1 the centre is
             ' (1,1) and the radius about 1.414.
-            direction = (Math.Pow(Math.Pow(DirVector.dx, 2) + Math.Pow(DirVector.dy, 2), 0.5) / Math.Sin(Half)) * Math.Cos(Half)
+            centreDistance = (Math.Pow(Math.Pow(DirVector.dx, 2) + Math.Pow(DirVector.dy, 2), 0.5) / Math.Sin(Half)) * Math.Cos(Half)
             ' Coincident end points make this a 0/0 Double division, which yields NaN rather than
             ' an exception. The Catch never sees it, and the function returns True with NaN in
             ' CtrX and CtrY.
@@ -53,11 +53,11 @@ Partial Public Class clsPreview
             perpup.dy = updir.dx
             '& because y increases downwards in VB, then reverse the y values of the perpup vector
             If dir = 1 Then
-                CtrX = direction * perpup.dx + ChordCtr_x
-                CtrY = direction * -perpup.dy + ChordCtr_y
+                CtrX = centreDistance * perpup.dx + ChordCtr_x
+                CtrY = centreDistance * -perpup.dy + ChordCtr_y
             Else
-                CtrX = direction * -perpup.dx + ChordCtr_x
-                CtrY = direction * perpup.dy + ChordCtr_y
+                CtrX = centreDistance * -perpup.dx + ChordCtr_x
+                CtrY = centreDistance * perpup.dy + ChordCtr_y
             End If
             ArcCentre = True
         Catch
@@ -437,7 +437,6 @@ Partial Public Class clsPreview
         Dim graphicsPathsAlt As System.Collections.Hashtable = Nothing
         If LastSelectionType = enSelectionFilter.Off Then LastSelectionType = SelectionFilter
         Dim graphicsPaths As System.Collections.Hashtable = GetGraphicsPathsFromSelectionFilter(LastSelectionType)
-        Dim lastFilter As enSelectionFilter = LastSelectionType
         ' Cycling happens only when SelectedInstances is not Nothing. DeselectAll first makes each
         ' step replace the selection rather than add to it.
         If SelectedInstances IsNot Nothing Then
